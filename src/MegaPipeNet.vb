@@ -2534,11 +2534,11 @@ L0:
         End If
     End Sub
     ''' <summary>
-    ''' SendEndInfo sends the selected protocol's cancel sequence and ends any transfer before the
-    ''' port handle is closed.
+    ''' While a transfer runs, SendEndInfo sends the selected protocol's cancel sequence and ends it
+    ''' before the port handle is closed.
     ''' </summary>
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
-        SendEndInfo()
+        If bAction Then SendEndInfo()
         CloseHandle(hPort)
         If disposing Then
             If Not (components Is Nothing) Then

@@ -1,0 +1,176 @@
+Imports System.Collections.Generic
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Threading
+Imports MegaPipe
+
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Test helpers: folders with sample files, the serial line (a socat pseudo-terminal whose far end
+''' is a real peer) and a recorder of MegaPipeNet's events.
+''' </summary>
+Public Module Helpers
+    ''' <summary>A new empty folder with src/ and dst/ inside.</summary>
+    Public Function NewDir() As String
+        Dim d As String = Path.Combine(Path.GetTempPath(), "megapipe-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(Path.Combine(d, "src"))
+        Directory.CreateDirectory(Path.Combine(d, "dst"))
+        Return d
+    End Function
+
+    ''' <summary>Writes a file holding every byte value, runs of one byte and the protocols' control bytes.</summary>
+    Public Function Sample(ByVal folder As String, ByVal name As String, ByVal size As Integer) As Byte()
+        Dim data(size - 1) As Byte
+        Dim special() As Byte = {0, &HD, &H11, &H13, &H18, &H1A, &H7E, &H7F, &HFF, &H23, &H26, &H2A}
+        For i As Integer = 0 To size - 1
+            data(i) = CByte((i * 7 + size) Mod 256)
+            If i Mod 11 = 0 Then data(i) = special((i \ 11) Mod special.Length)
+            If (i \ 64) Mod 5 = 2 Then data(i) = special((i \ 320) Mod special.Length)
+        Next
+        File.WriteAllBytes(Path.Combine(folder, name), data)
+        Return data
+    End Function
+
+
+    Public Function Launch(ByVal program As String, ByVal args As String, ByVal folder As String) As Process
+        Dim info As New ProcessStartInfo("setsid", program & " " & args)
+        info.WorkingDirectory = folder
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        info.RedirectStandardError = True
+        Dim p As Process = Process.Start(info)
+        p.BeginOutputReadLine()
+        p.BeginErrorReadLine()
+        Return p
+    End Function
+
+    Public Sub EndProcess(ByVal p As Process)
+        If p Is Nothing Then Exit Sub
+        If Not p.HasExited Then Process.Start("kill", "-s KILL -- -" & p.Id).WaitForExit(5000)
+        p.WaitForExit(5000)
+    End Sub
+
+    ''' <summary>Polls until the condition holds or the seconds run out.</summary>
+    Public Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        Dim limit As DateTime = DateTime.Now.AddSeconds(seconds)
+        While DateTime.Now < limit
+            If condition() Then Return True
+            Thread.Sleep(50)
+        End While
+        Return condition()
+    End Function
+End Module
+
+''' <summary>
+''' A serial line: socat makes COM1 (for the component, through COMPORT_DIR) and joins it to the far
+''' end, a socat address such as EXEC:rz or a second pseudo-terminal COM2.
+''' </summary>
+Public Class Line
+    Implements IDisposable
+    Public ReadOnly Folder As String
+    Private ReadOnly Socat As Process
+
+    ''' <summary>"{line}" in farEnd stands for the folder that holds the line's links.</summary>
+    Public Sub New(ByVal farEnd As String, ByVal peerFolder As String)
+        Folder = Path.Combine(Path.GetTempPath(), "megapipe-line-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(Folder)
+        Environment.SetEnvironmentVariable("COMPORT_DIR", Folder)
+        farEnd = farEnd.Replace("{line}", Folder)
+        Socat = Launch("socat", "pty,raw,echo=0,link=" & Folder & "/COM1 " & farEnd, peerFolder)
+        If Not WaitFor(Function() File.Exists(Folder & "/COM1") AndAlso (Not farEnd.StartsWith("pty") OrElse File.Exists(Folder & "/COM2")), 10) Then
+            Throw New IOException("socat made no line")
+        End If
+    End Sub
+
+    ''' <summary>A line whose far end is a second pseudo-terminal, COM2.</summary>
+    Public Shared Function Pair() As Line
+        Return New Line("pty,raw,echo=0,link={line}/COM2", Path.GetTempPath())
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        EndProcess(Socat)
+    End Sub
+End Class
+
+''' <summary>Drives one MegaPipeNet the way a host program does and records its events in order.</summary>
+Public Class Recorder
+    Implements IDisposable
+    Public WithEvents Pipe As New MegaPipeNet()
+    Public ReadOnly Events As New List(Of String)
+    Public ReadOnly Ended As New ManualResetEvent(False)
+    Public Finished As Boolean
+
+    Public Sub Log(ByVal text As String)
+        SyncLock Events
+            Events.Add(text)
+        End SyncLock
+    End Sub
+
+    Public Function Has(ByVal text As String) As Boolean
+        SyncLock Events
+            Return Events.Contains(text)
+        End SyncLock
+    End Function
+
+    Public Function Count(ByVal prefix As String) As Integer
+        SyncLock Events
+            Return Events.FindAll(Function(e) e.StartsWith(prefix)).Count
+        End SyncLock
+    End Function
+
+    ''' <summary>Opens COM1 and sets up a transfer; files are sent (upload) or name the XModem destination.</summary>
+    Public Sub Prepare(ByVal protocol As MegaPipeNet.enumProtocol, ByVal mode As MegaPipeNet.enumAction, ByVal workDir As String, ByVal ParamArray files() As String)
+        Pipe.Port = "COM1"
+        Pipe.PortOpen = True
+        Pipe.XferProtocol = protocol
+        Pipe.XferMode = mode
+        Pipe.XferWorkDir = workDir
+        Pipe.XferClearAllFiles()
+        For Each f As String In files
+            If mode = MegaPipeNet.enumAction.aUpload Then Pipe.XferAddFile(f) Else Pipe.XferSetDstFile(f)
+        Next
+    End Sub
+
+    ''' <summary>Starts the transfer and waits for FinishTransfer (True) or AbortTransfer (False).</summary>
+    Public Function Run(Optional ByVal seconds As Integer = 60) As Boolean
+        Pipe.XferStart = True
+        Ended.WaitOne(seconds * 1000)
+        Return Finished
+    End Function
+
+    Public Function Transfer(ByVal protocol As MegaPipeNet.enumProtocol, ByVal mode As MegaPipeNet.enumAction, ByVal workDir As String, ByVal ParamArray files() As String) As Boolean
+        Prepare(protocol, mode, workDir, files)
+        Return Run()
+    End Function
+
+    Private Sub Pipe_HasError(ByVal msg As String) Handles Pipe.HasError
+        Log("HasError:" & msg)
+    End Sub
+    Private Sub Pipe_DoInit() Handles Pipe.DoInit
+        Log("DoInit")
+    End Sub
+    Private Sub Pipe_StartFile(ByVal name As String) Handles Pipe.StartFile
+        Log("StartFile:" & name)
+    End Sub
+    Private Sub Pipe_OneBlockDone() Handles Pipe.OneBlockDone
+        Log("OneBlockDone:" & Pipe.XferCurrFileName & ":" & Pipe.XferCurrBytes & "/" & Pipe.XferCurrFileSize)
+    End Sub
+    Private Sub Pipe_FinishFile(ByVal name As String) Handles Pipe.FinishFile
+        Log("FinishFile:" & name)
+    End Sub
+    Private Sub Pipe_FinishTransfer() Handles Pipe.FinishTransfer
+        Log("FinishTransfer")
+        Finished = True
+        Ended.Set()
+    End Sub
+    Private Sub Pipe_AbortTransfer() Handles Pipe.AbortTransfer
+        Log("AbortTransfer")
+        Ended.Set()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Pipe.PortOpen = False
+        Pipe.Dispose()
+    End Sub
+End Class
