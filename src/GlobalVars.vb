@@ -222,8 +222,8 @@ Module GlobalVars
 	
     ''' <summary>
     ''' Each holds 2049 bytes (indices 0 to 2048). The block routines index them directly, so a
-    ''' start index plus count beyond 2049 makes Array.Copy throw. TxBuf feeds TxData, GoodWriteFile
-    ''' and CRC16 with InCRC False; Buffer feeds CRC16 with InCRC True and AddCrc32.
+    ''' start index plus count beyond 2049 makes Array.Copy throw. TxBuf feeds TxData and CRC16 with
+    ''' InCRC False; Buffer feeds GoodWriteFile, CRC16 with InCRC True and AddCrc32.
     ''' </summary>
     Public RxBuf(2048) As Byte
     Public TxBuf(2048) As Byte

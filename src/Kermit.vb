@@ -603,9 +603,10 @@ ReadPacketLabel:
                     nBufferCount = nBufferCount + 1
                     GoTo Continue1
                 End If
-                If x = 1 Then
+                If x > 0 Then
                     Buffer(nBufferCount) = HibitPrefix
                     nBufferCount = nBufferCount + 1
+                    b = p
                 End If
             End If
             If p < 32 Or p = 127 Then
@@ -722,9 +723,8 @@ Continue1:
         Else
             bUseHiBit = False
         End If
-        If RxPacketLen >= 8 Then
-            CheckType = Buffer(BufStart + 7)
-        End If
+        ' PrepInitPara offers check type 1 only, and two sides that differ use type 1.
+        CheckType = 49
         If RxPacketLen >= 9 Then
             RepeatPrefix = Buffer(BufStart + 8)
         Else
@@ -753,15 +753,15 @@ Continue1:
             HibitPrefix = Asc(" ")
             bUseHiBit = False
         End If
-        If RepeatPrefix > 32 And RepeatPrefix < 63 Or RepeatPrefix > 95 And RepeatPrefix < 127 And bUseRepeat Then
+        If (RepeatPrefix > 32 And RepeatPrefix < 63) Or (RepeatPrefix > 95 And RepeatPrefix < 127) Then
             bUseRepeat = True
         Else
             RepeatPrefix = Asc(" ")
             bUseRepeat = False
         End If
         TmpCap = 0
+        ' Long packets are not agreed to: ReadPacket cannot read them.
         If (CapabilitiesMask And 2) > 0 Then
-            TmpCap = TmpCap Or 2
             If MaxLongPacketLen > 1024 And Not CapabilitiesMask = 0 Then
                 MaxLongPacketLen = 1024
             Else

@@ -725,6 +725,7 @@ L0:
             End If
             If bTimeIsOut Then
                 If nTryTimes = 6 Then GoTo L0
+                bTimeIsOut = False
                 TimerOut.Enabled = True
                 Sleep(10)
             Else
@@ -769,7 +770,8 @@ L0:
                 TxBuf(0) = 2
             End If
             ' YModem block 0 has number 0 and complement &HFF, then the file name, a NUL and the
-            ' size in decimal digits, zero-padded. Only nBlockSize data bytes are checksummed and
+            ' size in decimal digits, padded with NUL. The receiver's ACK and "C" (or "G") ask for
+            ' block 1. Only nBlockSize data bytes are checksummed and
             ' sent, so the name, NUL and digits must fit in 128 bytes.
             If nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG Then
                 TxBuf(1) = 0
@@ -783,7 +785,7 @@ L0:
                 For i = 1 To Len(sSize)
                     TxBuf(3 + Len(sTmp) + i) = Asc(Mid$(sSize, i, 1))
                 Next
-                XYModem.XYPadWithZero(3 + Len(sTmp) + 1 + Len(sSize), 1024 - Len(sTmp) - Len(sSize) - 1)
+                Array.Clear(TxBuf, 3 + Len(sTmp) + 1 + Len(sSize), 1024 - Len(sTmp) - Len(sSize) - 1)
 
                 clsCommCalls.CRC16(3, nBlockSize, False)
                 TxBuf(3 + nBlockSize) = clsCommCalls.CRC16Hi
@@ -791,6 +793,7 @@ L0:
                 ' A frame is 3 header bytes, the data and the check bytes: 128 + 4 + 1 = 133 with
                 ' CRC, and 132 with a checksum.
                 clsCommCalls.TxData(0, nBlockSize + 4 + (nCheckSize - 1))
+                If Not WaitForYModemStart(0) Then GoTo L0
             ElseIf nXferProtocol = enumProtocol.pYModemG Then
                 clsCommCalls.ClearInput()
 
@@ -814,7 +817,7 @@ L3:
                         nBlockSize = 128
                         TxBuf(0) = 1
                     End If
-                    ' The short last block is padded with zeros to a full block.
+                    ' The short last block is padded with &H1A to a full block.
                     If nReadCount < nBlockSize Then XYModem.XYPadWithZero(3 + nReadCount, nBlockSize - nReadCount)
                     If nXferProtocol = enumProtocol.pXModemChecksum Then
                         TxBuf(3 + nBlockSize) = XYModem.GetCheckSum(3, nBlockSize, False)
@@ -878,6 +881,7 @@ L3:
                         End If
                         If bTimeIsOut Then
                             If nTryTimes = 6 Then GoTo L0
+                            bTimeIsOut = False
                             TimerOut.Enabled = True
                         End If
                     Loop
@@ -904,6 +908,8 @@ L5:
                         clsCommCalls.ReadData(nCount)
                         If RxBuf(0) = 6 Then
                             TimerOut.Enabled = False
+                            ' A YModem receiver follows the ACK with "C" (or "G") for the next block 0.
+                            If (nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG) AndAlso Not WaitForYModemStart(nCount) Then GoTo L0
                             GoTo L6
                         Else
                             TimerOut.Enabled = False
@@ -912,6 +918,7 @@ L5:
                     End If
                 Loop Until bTimeIsOut
                 If nTryTimes = 6 Then GoTo L0
+                bTimeIsOut = False
                 TimerOut.Enabled = True
                 Sleep(10)
             Loop
@@ -936,6 +943,30 @@ L0:
         bAction = False
         SendEndInfo()
     End Sub
+
+    ''' <summary>
+    ''' Waits until the last byte read is "C" or "G", a YModem receiver's call for the next block;
+    ''' the last of the nRead bytes already in RxBuf counts. Six timeouts give False.
+    ''' </summary>
+    Private Function WaitForYModemStart(ByVal nRead As Integer) As Boolean
+        nTryTimes = 0
+        bTimeIsOut = False
+        TimerOut.Enabled = True
+        Do
+            If nRead >= 1 AndAlso (RxBuf(nRead - 1) = Asc("C") Or RxBuf(nRead - 1) = Asc("G")) Then
+                TimerOut.Enabled = False
+                Return True
+            End If
+            If bTimeIsOut Then
+                If nTryTimes = 6 Then Return False
+                bTimeIsOut = False
+                TimerOut.Enabled = True
+            End If
+            Sleep(10)
+            nRead = clsCommCalls.GetAvailDataCount()
+            If nRead >= 1 Then clsCommCalls.ReadData(nRead)
+        Loop
+    End Function
 
     ''' <summary>
     ''' XModem and YModem receiver. Each good block stays in Buffer and is written only when the
@@ -1013,6 +1044,7 @@ L3:
                     If nTryTimes = 6 Then ' cancel transfer
                         GoTo L0
                     End If
+                    bTimeIsOut = False
                     TimerOut.Enabled = True
                     Sleep(10)
                     GoTo L3
@@ -1047,8 +1079,9 @@ L3:
         Do
             If bAbort Then SendEndInfo() : Exit Sub
 
-            ' nComeInCount bytes are already waiting, either from the start-up wait or from the
-            ' wait at L5.
+            ' Bytes are already waiting, either from the start-up wait or from the wait at L5. Only
+            ' the first is read here; the frame loop below reads the rest of a frame.
+            nComeInCount = 1
             clsCommCalls.ReadData(nComeInCount)
             ' A CAN counts as a stop only if the next five bytes read are all CAN.
             If RxBuf(0) = 24 Then
@@ -1063,6 +1096,8 @@ L3:
                 End If
             ElseIf RxBuf(0) = 4 Then
                 nLen = XYModem.XYGetLengthOFNonZeros(nPrevBlockSize)
+                ' YModem's block 0 gave the size, which decides where the last block ends.
+                If nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG Then nLen = lXferCurrFileSize - lCount
                 lCurrOffset = lXferCurrBytes
                 clsCommCalls.GoodWriteFile(3, nLen)
                 lCount = lCount + nLen
@@ -1139,6 +1174,7 @@ L3:
                         If nTryTimes = 6 Then
                             GoTo L0
                         End If
+                        bTimeIsOut = False
                         TimerOut.Enabled = True
                     End If
                 Loop
@@ -1159,14 +1195,11 @@ L3:
                     End If
                 End If
                 If sCheck Then
-                    ' Block 0 before any data is a YModem header. An all-zero header ends the
+                    ' Block 0 before any data is a YModem header. An empty file name ends the
                     ' batch.
                     If Buffer(1) = 0 And lCount = 0 Then
                         bSaveData = False
-                        oHandle = True
-                        For i = 0 To nBlockSize
-                            If Buffer(3 + i) <> 0 Then oHandle = False
-                        Next i
+                        oHandle = (Buffer(3) = 0)
                         If oHandle Then
                             TxBuf(0) = 6
                             clsCommCalls.TxData(0, 1)
@@ -1187,6 +1220,7 @@ L3:
                         sXferCurrFileName = sDstFileName
                         i = i + 1
                         lXferCurrFileSize = 0
+                        lXferCurrBytes = 0
                         While ((Not (Buffer(3 + i) = 0)) And Not (Buffer(3 + i) = 32))
                             lXferCurrFileSize = lXferCurrFileSize * 10 + (Buffer(3 + i) - Asc("0"))
                             i = i + 1
@@ -1263,6 +1297,7 @@ L5:
                     If nTryTimes = 6 Then 'cancel transfer
                         GoTo L0
                     End If
+                    bTimeIsOut = False
                     TimerOut.Enabled = True
                 End If
             Loop
@@ -1300,11 +1335,13 @@ L1:
             ZModem.SendHexHeader()
 
             Do 'WaitHeader
+                If bAbort Then SendEndInfo() : Exit Sub
                 i = ZModem.GetHeader()
                 If i <> -1 Then Exit Do 'WaitHeader
 
                 If bTimeIsOut Then
                     If nTryTimes = 6 Then GoTo L0
+                    bTimeIsOut = False
                     TimerOut.Enabled = True
                     Sleep(10)
                     GoTo L1
@@ -1372,6 +1409,7 @@ NextFile:
         nTryTimes = 0
         TimerOut.Enabled = True
         Do 'WaitReceiver
+            If bAbort Then SendEndInfo() : Exit Sub
             ' 9 carries the offset the receiver wants data from, and 5 skips this file. 16, 8 and
             ' 7 end the session, and -1 means no header yet. Any other type jumps to the closing
             ' handshake.
@@ -1396,6 +1434,7 @@ NextFile:
             End Select
             If bTimeIsOut Then
                 If nTryTimes = 6 Then GoTo L0
+                bTimeIsOut = False
                 TimerOut.Enabled = True
             End If
         Loop
@@ -1459,6 +1498,7 @@ L7:
                         If i <> -1 Then Exit Do 'WaitReceiver0
                         If bTimeIsOut Then
                             If nTryTimes = 6 Then GoTo L0
+                            bTimeIsOut = False
                             TimerOut.Enabled = True
                         Else
                             Exit Do
@@ -1482,6 +1522,7 @@ L7:
                         End If
                         If bTimeIsOut Then
                             If nTryTimes = 6 Then GoTo L0
+                            bTimeIsOut = False
                             TimerOut.Enabled = True
                         Else
                             Exit Do
@@ -1602,6 +1643,7 @@ L0:
 
             If bTimeIsOut Then
                 If nTryTimes = 6 Then GoTo L0
+                bTimeIsOut = False
                 TimerOut.Enabled = True
                 Sleep(10)
             Else
@@ -1696,7 +1738,7 @@ L4:
                         ' header says this side is ready for the next one.
                         If nRxHeaderType = 11 Then
                             lTmp = ZModem.GetLongFromHeader()
-                            RaiseEvent FinishFile(aSrcFileName(FileIndex))
+                            RaiseEvent FinishFile(sDstFileName)
                             CloseHandle(lFileHandle)
                             ZModem.PutLongIntoHeader(0)
                             nTxHeaderType = 1
@@ -1712,6 +1754,7 @@ L4:
                         ' if timeout occurs
                         If bTimeIsOut Then
                             If nTryTimes = 6 Then GoTo L0
+                            bTimeIsOut = False
                             TimerOut.Enabled = True
                         End If
                     End If
@@ -1733,6 +1776,7 @@ L4:
             Else
                 If bTimeIsOut Then
                     If nTryTimes = 6 Then GoTo L0
+                    bTimeIsOut = False
                     TimerOut.Enabled = True
                 End If
             End If
@@ -1786,6 +1830,7 @@ LL3:
 
                             If (bTimeIsOut) Then
                                 If (nTryTimes = 6) Then GoTo L0
+                                bTimeIsOut = False
                                 TimerOut.Enabled = True
                                 Sleep(10)
                                 GoTo LL4
@@ -1839,6 +1884,7 @@ LL2:
                             If (RxPacketType = 81) Then
                                 If (bTimeIsOut) Then
                                     If (nTryTimes = 6) Then GoTo L0
+                                    bTimeIsOut = False
                                     TimerOut.Enabled = True
                                     GoTo LL1
                                 Else
@@ -1894,6 +1940,7 @@ LL13:
                                     If nTryTimes = 6 Then
                                         GoTo L0
                                     End If
+                                    bTimeIsOut = False
                                     TimerOut.Enabled = True
                                     GoTo LL11
                                 Else
@@ -1950,6 +1997,7 @@ LL113:
                                     If nTryTimes = 6 Then
                                         GoTo L0
                                     End If
+                                    bTimeIsOut = False
                                     TimerOut.Enabled = True
                                     GoTo LL111
                                 Else
@@ -2048,6 +2096,7 @@ L1:
                         If (RxPacketType = 81) Then
                             If bTimeIsOut Then
                                 If nTryTimes = 6 Then GoTo L0
+                                bTimeIsOut = False
                                 TimerOut.Enabled = True
                                 Sleep(10)
                             Else
@@ -2059,8 +2108,8 @@ L1:
                                 Kermit.NegoPara()
                                 Kermit.PrepInitPara()
                                 ' The ACK ("Y") echoes the sender's packet number and carries this
-                                ' side's parameters from PrepInitPara.
-                                Kermit.SendPacket(89, RxPacketNo, RxPacketLen)
+                                ' side's ten parameters from PrepInitPara.
+                                Kermit.SendPacket(89, RxPacketNo, 10)
                                 TimerOut.Enabled = False
                                 KState = 70 'supposed to be file, but....
                                 GoTo L1
@@ -2078,6 +2127,7 @@ L1:
                         If (RxPacketType = 81) Then
                             If bTimeIsOut Then
                                 If nTryTimes = 6 Then GoTo L0
+                                bTimeIsOut = False
                                 TimerOut.Enabled = True
                             End If
                         Else
@@ -2125,6 +2175,7 @@ L1:
 
                             If bTimeIsOut Then
                                 If nTryTimes = 6 Then GoTo L0
+                                bTimeIsOut = False
                                 TimerOut.Enabled = True
                             End If
                         Else
@@ -2162,6 +2213,7 @@ L1:
                         If (RxPacketType = 81) Then ' we should be done!
                             If bTimeIsOut Then
                                 If nTryTimes = 6 Then GoTo L0
+                                bTimeIsOut = False
                                 TimerOut.Enabled = True
                             End If
                         Else

@@ -254,7 +254,7 @@ L0:
         End If
         b2 = b And &H7FI
         lClrLastChar = zLastChar And &H7FI
-        If (b = &H10) Or (b = cXON) Or (b = &H13) Or (b = &H90) Or (b = &H91) Or (b = &H93) Or (b = &H18) Then
+        If bCtrlEsc Or (b = &H10) Or (b = cXON) Or (b = &H13) Or (b = &H90) Or (b = &H91) Or (b = &H93) Or (b = &H18) Then
             OkChar = True
             zLastChar = b Xor &H40
         Else
@@ -396,8 +396,11 @@ done:
         TxBuf(5) = clsCommCalls.CRC16Hi
         TxBuf(6) = clsCommCalls.CRC16Lo
 
+        ' SendByte builds its output in TxBuf, so the header is sent from a copy.
+        Dim Header(6) As Byte
+        Array.Copy(TxBuf, Header, 7)
         For i = 0 To 6
-            SendByte(TxBuf(i))
+            SendByte(Header(i))
         Next i
 
     End Sub

@@ -248,9 +248,9 @@ Module clsCommCalls
 	End Function
 
     ''' <summary>
-    ''' Writes TxBuf(StartPos) through TxBuf(StartPos + count - 1) to lFileHandle at its current
-    ''' position, in 1200-byte calls. The source is always TxBuf, even for data that was read into
-    ''' Buffer. A count of 2048 is written as 1200 bytes and then 848.
+    ''' Writes Buffer(StartPos) through Buffer(StartPos + count - 1), where the receivers hold a
+    ''' received block, to lFileHandle at its current position, in 1200-byte calls. A count of 2048
+    ''' is written as 1200 bytes and then 848.
     ''' </summary>
     Public Sub GoodWriteFile(ByVal StartPos As Integer, ByVal count As Integer)
 		Dim lpNumberOfByteswritten As Integer
@@ -272,7 +272,7 @@ Module clsCommCalls
 		OvlW.Offset = lCurrOffset
 		For i = 1 To ReturnCode - 1
 			Sleep(1)
-            Array.Copy(TxBuf, StartPos + (i - 1) * WriteBlock, MidBuf, 0, WriteBlock)
+            Array.Copy(Buffer, StartPos + (i - 1) * WriteBlock, MidBuf, 0, WriteBlock)
 			result = WriteFile(lFileHandle, MidBuf, WriteBlock, _
 				lpNumberOfByteswritten, 0)
 			OvlW.Offset = OvlW.Offset + lpNumberOfByteswritten
@@ -281,7 +281,7 @@ Module clsCommCalls
         If (ReturnCode - 1) * WriteBlock < Timeout_Renamed Then
 			TimeOutLimit = Timeout_Renamed - (ReturnCode - 1) * WriteBlock
 			ReDim MidBuf(TimeOutLimit - 1)
-            Array.Copy(TxBuf, StartPos + (ReturnCode - 1) * WriteBlock, MidBuf, 0, TimeOutLimit)
+            Array.Copy(Buffer, StartPos + (ReturnCode - 1) * WriteBlock, MidBuf, 0, TimeOutLimit)
 			result = WriteFile(lFileHandle, MidBuf, TimeOutLimit, _
 				lpNumberOfByteswritten, 0)
 			Sleep(1)

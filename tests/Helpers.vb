@@ -32,7 +32,7 @@ Public Module Helpers
         Return data
     End Function
 
-
+    ''' <summary>Starts a program in a session of its own, so that ending it by its id ends its children too.</summary>
     Public Function Launch(ByVal program As String, ByVal args As String, ByVal folder As String) As Process
         Dim info As New ProcessStartInfo("setsid", program & " " & args)
         info.WorkingDirectory = folder
@@ -45,10 +45,30 @@ Public Module Helpers
         Return p
     End Function
 
+    ''' <summary>Starts the example program on COM2 of this line's folder, as a second host program.</summary>
+    Public Function LaunchExample(ByVal args As String) As Process
+        Return Launch("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MegaPipeExample.exe") & " COM2 " & args, Path.GetTempPath())
+    End Function
+
     Public Sub EndProcess(ByVal p As Process)
         If p Is Nothing Then Exit Sub
         If Not p.HasExited Then Process.Start("kill", "-s KILL -- -" & p.Id).WaitForExit(5000)
         p.WaitForExit(5000)
+    End Sub
+
+    Public ReadOnly Batch As String() = {"a.bin", "b.bin", "c.bin"}
+
+    Public Sub SampleBatch(ByVal folder As String)
+        Sample(folder, "a.bin", 500)
+        Sample(folder, "b.bin", 3000)
+        Sample(folder, "c.bin", 20000)
+    End Sub
+
+    ''' <summary>Each named file in dir/dst is byte for byte the one in dir/src.</summary>
+    Public Sub AssertSame(ByVal dir As String, ByVal names As String())
+        For Each name As String In names
+            Xunit.Assert.Equal(File.ReadAllBytes(dir & "/src/" & name), File.ReadAllBytes(dir & "/dst/" & name))
+        Next
     End Sub
 
     ''' <summary>Polls until the condition holds or the seconds run out.</summary>
@@ -88,6 +108,11 @@ Public Class Line
         Return New Line("pty,raw,echo=0,link={line}/COM2", Path.GetTempPath())
     End Function
 
+    ''' <summary>Waits for the far end to end the line (a peer that exits ends socat).</summary>
+    Public Function Ends(ByVal seconds As Integer) As Boolean
+        Return Socat.WaitForExit(seconds * 1000)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         EndProcess(Socat)
     End Sub
@@ -98,12 +123,15 @@ Public Class Recorder
     Implements IDisposable
     Public WithEvents Pipe As New MegaPipeNet()
     Public ReadOnly Events As New List(Of String)
+    ''' <summary>Each transfer event with XferCurrFileName, XferCurrBytes and XferCurrFileSize as it was raised.</summary>
+    Public ReadOnly Progress As New List(Of String)
     Public ReadOnly Ended As New ManualResetEvent(False)
     Public Finished As Boolean
 
     Public Sub Log(ByVal text As String)
         SyncLock Events
             Events.Add(text)
+            If Not text.StartsWith("HasError") Then Progress.Add(text.Split(":"c)(0) & " " & Pipe.XferCurrFileName & " " & Pipe.XferCurrBytes & "/" & Pipe.XferCurrFileSize)
         End SyncLock
     End Sub
 
@@ -154,7 +182,7 @@ Public Class Recorder
         Log("StartFile:" & name)
     End Sub
     Private Sub Pipe_OneBlockDone() Handles Pipe.OneBlockDone
-        Log("OneBlockDone:" & Pipe.XferCurrFileName & ":" & Pipe.XferCurrBytes & "/" & Pipe.XferCurrFileSize)
+        Log("OneBlockDone")
     End Sub
     Private Sub Pipe_FinishFile(ByVal name As String) Handles Pipe.FinishFile
         Log("FinishFile:" & name)
