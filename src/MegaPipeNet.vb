@@ -770,9 +770,9 @@ L0:
                 TxBuf(0) = 2
             End If
             ' YModem block 0 has number 0 and complement &HFF, then the file name, a NUL and the
-            ' size in decimal digits, padded with NUL. The receiver's ACK and "C" (or "G") ask for
-            ' block 1. Only nBlockSize data bytes are checksummed and
-            ' sent, so the name, NUL and digits must fit in 128 bytes.
+            ' size in decimal digits, padded with NUL. Only nBlockSize data bytes are checksummed and
+            ' sent, so the name, NUL and digits must fit in 128 bytes. The receiver's ACK and "C"
+            ' (or "G") ask for block 1.
             If nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG Then
                 TxBuf(1) = 0
                 TxBuf(2) = &HFF
