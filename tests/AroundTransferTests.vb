@@ -6,16 +6,6 @@ Imports A = MegaPipe.MegaPipeNet.enumAction
 
 ''' <summary>J19-J21: refusals before a transfer, stopping one, progress, timeouts and unsafe names.</summary>
 Public Class AroundTransferTests
-    Private Shared Sub Setup(ByVal r As Recorder, ByVal protocol As P, ByVal mode As A, ByVal workDir As String, ByVal ParamArray files() As String)
-        r.Pipe.XferProtocol = protocol
-        r.Pipe.XferMode = mode
-        r.Pipe.XferWorkDir = workDir
-        r.Pipe.XferClearAllFiles()
-        For Each f As String In files
-            r.Pipe.XferAddFile(f)
-        Next
-    End Sub
-
     <Fact>
     Public Sub RefusalsRaiseTheirErrorAndStartNothing()
         Dim dir As String = NewDir()
@@ -25,23 +15,23 @@ Public Class AroundTransferTests
         File.WriteAllBytes(src & "/empty.bin", New Byte() {})
         Using serial = Line.Pair(), r As New Recorder()
             r.Pipe.Port = "COM1"
-            Setup(r, P.pZModem, A.aUpload, src, "a.bin")
+            r.Configure(P.pZModem, A.aUpload, src, "a.bin")
             r.Pipe.XferStart = True
             Assert.True(r.Has("HasError:COM1 is not open yet."))
             r.Pipe.PortOpen = True
 
-            Setup(r, P.pZModem, A.aUpload, "")
+            r.Configure(P.pZModem, A.aUpload, "")
             r.Pipe.XferStart = True
-            Setup(r, P.pZModem, A.aDownload, "")
+            r.Configure(P.pZModem, A.aDownload, "")
             r.Pipe.XferStart = True
-            Setup(r, P.pZModem, A.aDownload, dir & "/nope")
+            r.Configure(P.pZModem, A.aDownload, dir & "/nope")
             r.Pipe.XferStart = True
-            Setup(r, P.pZModem, A.aUpload, src, "missing.bin", "empty.bin")
+            r.Configure(P.pZModem, A.aUpload, src, "missing.bin", "empty.bin")
             r.Pipe.XferStart = True
-            Setup(r, P.pXModemCRC, A.aDownload, dir & "/dst")
+            r.Configure(P.pXModemCRC, A.aDownload, dir & "/dst")
             r.Pipe.XferSetDstFile("")
             r.Pipe.XferStart = True
-            Setup(r, P.pXModemCRC, A.aUpload, src, "a.bin", "b.bin")
+            r.Configure(P.pXModemCRC, A.aUpload, src, "a.bin", "b.bin")
             Assert.Equal(New String() {"HasError:COM1 is not open yet.",
                                        "HasError:Uploading directory is empty.",
                                        "HasError:Downloading directory is empty.",
@@ -52,7 +42,7 @@ Public Class AroundTransferTests
                                        "HasError:XModem can not only transfer one file at one time"}, r.Events.ToArray())
 
             ' The far end is silent, so this transfer waits until it is stopped.
-            Setup(r, P.pZModem, A.aUpload, src, "a.bin")
+            r.Configure(P.pZModem, A.aUpload, src, "a.bin")
             r.Pipe.XferStart = True
             r.Pipe.XferStart = True
             Assert.True(r.Has("HasError:You can't do file-transfer now since another file-transfer is underway."))

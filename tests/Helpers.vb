@@ -147,10 +147,15 @@ Public Class Recorder
         End SyncLock
     End Function
 
-    ''' <summary>Opens COM1 and sets up a transfer; files are sent (upload) or name the XModem destination.</summary>
+    ''' <summary>Opens COM1 and sets up a transfer.</summary>
     Public Sub Prepare(ByVal protocol As MegaPipeNet.enumProtocol, ByVal mode As MegaPipeNet.enumAction, ByVal workDir As String, ByVal ParamArray files() As String)
         Pipe.Port = "COM1"
         Pipe.PortOpen = True
+        Configure(protocol, mode, workDir, files)
+    End Sub
+
+    ''' <summary>Sets up a transfer; files are sent (upload) or name the XModem destination.</summary>
+    Public Sub Configure(ByVal protocol As MegaPipeNet.enumProtocol, ByVal mode As MegaPipeNet.enumAction, ByVal workDir As String, ByVal ParamArray files() As String)
         Pipe.XferProtocol = protocol
         Pipe.XferMode = mode
         Pipe.XferWorkDir = workDir
