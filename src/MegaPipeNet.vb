@@ -2306,9 +2306,12 @@ L0:
             Kermit.SendAbort()
         End If
 L0:
-        ' AbortTransfer is raised only on the failure path. XferStop sets bAbort before calling
-        ' here, so a user stop ends without this event.
+        ' AbortTransfer is raised only on the failure path, and once: setting bAbort with it keeps a
+        ' second run through here (Mono's On Error catches the Abort below, and the protocol routine
+        ' calls again) from raising it again. XferStop sets bAbort before calling here, so a user
+        ' stop ends without this event.
         If bAbort = False Then
+            bAbort = True
             RaiseEvent AbortTransfer()
         End If
         bAction = False

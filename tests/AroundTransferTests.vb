@@ -109,6 +109,8 @@ Public Class AroundTransferTests
             Assert.Equal(5, r.Count("HasError:No response (timeout), try again..."))
             Assert.True(r.Has("HasError:Too many errors, action terminated."))
             Assert.Equal("AbortTransfer", r.Events(r.Events.Count - 1))
+            Threading.Thread.Sleep(1000)
+            Assert.Equal(1, r.Count("AbortTransfer"))
         End Using
     End Sub
 
