@@ -246,7 +246,7 @@ Module GlobalVars
 	''' Same value as CAN (24).
 	''' </summary>
 	Public Const ZDLE As Integer = 24 ' ZDLE Character (Ctrl-X)
-	Public Const ZDLEE As Integer = 84
+	Public Const ZDLEE As Integer = 88
 	Public Const ZBIN As Integer = 65 ' Binary Frame Marker "A"
 	Public Const ZHEX As Integer = 66 ' Hex Frame Marker "B"
 	Public Const ZBIN32 As Integer = 67 ' Binary Frame Marker "C"
@@ -432,7 +432,7 @@ Module GlobalVars
 	Public Const GENERIC_READ As Integer = &H80000000
 	Public Const GENERIC_WRITE As Integer = &H40000000
 	Public Const INVALID_HANDLE_VALUE As Integer = -1
-	Public Const MAXDWORD As Integer = &HFFFF
+	Public Const MAXDWORD As Integer = &HFFFFFFFF
 	
 	Public Const lUnixDaysBase As Integer = 719163
 	Public Const lSecsPerDay As Integer = 86400

@@ -714,9 +714,13 @@ L0:
                 ElseIf RxBuf(nCount - 1) = 24 Then
                     GoTo L0
                 ElseIf RxBuf(nCount - 1) = Asc("C") And nXferProtocol = enumProtocol.pYModemG Then
+                    TimerOut.Enabled = False
+                    FileIndex = 0
                     nXferProtocol = enumProtocol.pYModem
                     Exit Do
                 ElseIf RxBuf(nCount - 1) = Asc("C") And nXferProtocol = enumProtocol.pXModemChecksum Then
+                    TimerOut.Enabled = False
+                    FileIndex = 0
                     nXferProtocol = enumProtocol.pXModem1K
                     nBlockSize = 1024
                     nCheckSize = 2
@@ -748,7 +752,7 @@ L0:
             If lFileHandle.ToInt32 = -1 Then
                 RaiseEvent HasError("Can not open file " + aSrcFileName(FileIndex))
                 FileIndex = FileIndex + 1
-                If FileIndex >= nTotalFiles Then GoTo L4
+                If FileIndex >= nTotalFiles Then Exit Do
                 CloseHandle(lFileHandle)
                 Continue Do
             End If
@@ -899,6 +903,7 @@ L5:
                 clsCommCalls.ClearInput()
                 clsCommCalls.TxData(0, 1)
                 Sleep(10)
+                bTimeIsOut = False
                 TimerOut.Enabled = True
                 Do
                     If bAbort Then SendEndInfo() : Exit Sub
@@ -1098,6 +1103,8 @@ L3:
                 nLen = XYModem.XYGetLengthOFNonZeros(nPrevBlockSize)
                 ' YModem's block 0 gave the size, which decides where the last block ends.
                 If nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG Then nLen = lXferCurrFileSize - lCount
+                ' Only a block still held is written: a repeated last block was written already.
+                If Not bSaveData Then nLen = 0
                 lCurrOffset = lXferCurrBytes
                 clsCommCalls.GoodWriteFile(3, nLen)
                 lCount = lCount + nLen
@@ -1277,7 +1284,6 @@ L3:
             Else
                 bSaveData = False
                 TxBuf(0) = 21
-                clsCommCalls.TxData(0, 1)
                 If nXferProtocol <> enumProtocol.pYModemG Then
                     clsCommCalls.TxData(0, 1)
                 End If
@@ -1500,8 +1506,6 @@ L7:
                             If nTryTimes = 6 Then GoTo L0
                             bTimeIsOut = False
                             TimerOut.Enabled = True
-                        Else
-                            Exit Do
                         End If
                     Loop
                     If nRxHeaderType = 1 Then
@@ -1524,8 +1528,6 @@ L7:
                             If nTryTimes = 6 Then GoTo L0
                             bTimeIsOut = False
                             TimerOut.Enabled = True
-                        Else
-                            Exit Do
                         End If
                     Loop
                     ' Type 3 acknowledges the window, so the count restarts and a new data header
@@ -1663,8 +1665,8 @@ L4:
                 End If
 
                 ' The file-info subpacket must end with the reply-requested code 363; anything
-                ' else leaves this loop.
-                If j <> 363 Then Exit Do
+                ' else ends the transfer.
+                If j <> 363 Then GoTo L0
                 ' GetFileInfo leaves the name in sFileName and the size in lFileSize, as the next
                 ' lines use them.
                 ZModem.GetFileInfo()
@@ -1765,9 +1767,7 @@ L4:
                 ZModem.PutLongIntoHeader(0)
                 ZModem.SendHexHeader()
                 j = ZModem.TimeOutRead() 'ignore char "O" which the Sender would send
-                If j <> Asc("O") Then Exit Sub
-                j = ZModem.TimeOutRead()
-                If j <> Asc("O") Then Exit Sub
+                If j = Asc("O") Then j = ZModem.TimeOutRead()
                 TimerOut.Enabled = False
                 RaiseEvent FinishTransfer()
                 bAction = False
@@ -2317,6 +2317,8 @@ L0:
         bAction = False
         TimerOut.Enabled = False
         CloseHandle(lFileHandle)
+        ' A later close of this value (XferStop closes it again) must not reach a reused handle.
+        lFileHandle = New IntPtr(INVALID_HANDLE_VALUE)
         ' When this runs on the transfer thread itself, Abort ends that thread with
         ' ThreadAbortException, so no code after a SendEndInfo call in the protocol routines is
         ' reached. Called from XferStop or Dispose, it stops the worker from the caller's thread.

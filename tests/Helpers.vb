@@ -32,18 +32,40 @@ Public Module Helpers
         Return data
     End Function
 
-    ''' <summary>Starts a program in a session of its own, so that ending it by its id ends its children too.</summary>
-    Public Function Launch(ByVal program As String, ByVal args As String, ByVal folder As String) As Process
+    ''' <summary>Starts a program in a session of its own, so that ending it by its id ends its children too.
+    ''' A relayed one keeps its standard input and output as streams for the caller.</summary>
+    Public Function Launch(ByVal program As String, ByVal args As String, ByVal folder As String, Optional ByVal relayed As Boolean = False) As Process
         Dim info As New ProcessStartInfo("setsid", program & " " & args)
         info.WorkingDirectory = folder
         info.UseShellExecute = False
+        info.RedirectStandardInput = relayed
         info.RedirectStandardOutput = True
         info.RedirectStandardError = True
         Dim p As Process = Process.Start(info)
-        p.BeginOutputReadLine()
+        If Not relayed Then p.BeginOutputReadLine()
         p.BeginErrorReadLine()
         Return p
     End Function
+
+    ''' <summary>Copies source to target on a thread of its own, each read passed through change.</summary>
+    Public Sub Pump(ByVal source As Stream, ByVal target As Stream, ByVal change As Func(Of Byte(), Byte()))
+        Dim copy As New Thread(Sub()
+                                   Dim buffer(4095) As Byte
+                                   Try
+                                       Dim n As Integer = source.Read(buffer, 0, buffer.Length)
+                                       While n > 0
+                                           Dim bytes As Byte() = change(buffer.Take(n).ToArray())
+                                           target.Write(bytes, 0, bytes.Length)
+                                           target.Flush()
+                                           n = source.Read(buffer, 0, buffer.Length)
+                                       End While
+                                       target.Close()
+                                   Catch ex As Exception
+                                   End Try
+                               End Sub)
+        copy.IsBackground = True
+        copy.Start()
+    End Sub
 
     ''' <summary>Starts the example program on COM2 of this line's folder, as a second host program.</summary>
     Public Function LaunchExample(ByVal args As String) As Process
@@ -89,15 +111,26 @@ End Module
 Public Class Line
     Implements IDisposable
     Public ReadOnly Folder As String
-    Private ReadOnly Socat As Process
+    Private ReadOnly Socat, Peer As Process
 
-    ''' <summary>"{line}" in farEnd stands for the folder that holds the line's links.</summary>
-    Public Sub New(ByVal farEnd As String, ByVal peerFolder As String)
+    ''' <summary>
+    ''' "{line}" in farEnd stands for the folder that holds the line's links. With change, farEnd is
+    ''' a peer's command line instead: socat joins COM1 to this test, which passes COM1's bytes to the
+    ''' peer and what the peer writes through change back to COM1.
+    ''' </summary>
+    Public Sub New(ByVal farEnd As String, ByVal peerFolder As String, Optional ByVal change As Func(Of Byte(), Byte()) = Nothing)
         Folder = Path.Combine(Path.GetTempPath(), "megapipe-line-" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(Folder)
         Environment.SetEnvironmentVariable("COMPORT_DIR", Folder)
         farEnd = farEnd.Replace("{line}", Folder)
-        Socat = Launch("socat", "pty,raw,echo=0,link=" & Folder & "/COM1 " & farEnd, peerFolder)
+        If change Is Nothing Then
+            Socat = Launch("socat", "pty,raw,echo=0,link=" & Folder & "/COM1 " & farEnd, peerFolder)
+        Else
+            Socat = Launch("socat", "pty,raw,echo=0,link=" & Folder & "/COM1 STDIO", peerFolder, True)
+            Peer = Launch(farEnd, "", peerFolder, True)
+            Pump(Socat.StandardOutput.BaseStream, Peer.StandardInput.BaseStream, Function(bytes) bytes)
+            Pump(Peer.StandardOutput.BaseStream, Socat.StandardInput.BaseStream, change)
+        End If
         If Not WaitFor(Function() File.Exists(Folder & "/COM1") AndAlso (Not farEnd.StartsWith("pty") OrElse File.Exists(Folder & "/COM2")), 10) Then
             Throw New IOException("socat made no line")
         End If
@@ -114,6 +147,7 @@ Public Class Line
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        EndProcess(Peer)
         EndProcess(Socat)
     End Sub
 End Class
@@ -127,6 +161,8 @@ Public Class Recorder
     Public ReadOnly Progress As New List(Of String)
     Public ReadOnly Ended As New ManualResetEvent(False)
     Public Finished As Boolean
+    ''' <summary>Milliseconds the FinishFile handler takes, as in a host program that does work there.</summary>
+    Public FinishFileDelay As Integer
 
     Public Sub Log(ByVal text As String)
         SyncLock Events
@@ -172,6 +208,22 @@ Public Class Recorder
         Return Finished
     End Function
 
+    ''' <summary>
+    ''' Starts the transfer, then the example with these arguments on COM2 as the far end, and checks
+    ''' that both finish well.
+    ''' </summary>
+    Public Sub RunWithExample(ByVal args As String)
+        Pipe.XferStart = True
+        Dim peer As Process = LaunchExample(args)
+        Try
+            Xunit.Assert.True(Ended.WaitOne(60000) And Finished)
+            Xunit.Assert.True(peer.WaitForExit(10000))
+            Xunit.Assert.Equal(0, peer.ExitCode)
+        Finally
+            EndProcess(peer)
+        End Try
+    End Sub
+
     Public Function Transfer(ByVal protocol As MegaPipeNet.enumProtocol, ByVal mode As MegaPipeNet.enumAction, ByVal workDir As String, ByVal ParamArray files() As String) As Boolean
         Prepare(protocol, mode, workDir, files)
         Return Run()
@@ -191,6 +243,7 @@ Public Class Recorder
     End Sub
     Private Sub Pipe_FinishFile(ByVal name As String) Handles Pipe.FinishFile
         Log("FinishFile:" & name)
+        Thread.Sleep(FinishFileDelay)
     End Sub
     Private Sub Pipe_FinishTransfer() Handles Pipe.FinishTransfer
         Log("FinishTransfer")

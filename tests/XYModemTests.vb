@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.IO
 Imports MegaPipe
 Imports Xunit
@@ -74,6 +75,46 @@ Public Class XYModemTests
             End Try
         End Using
         AssertSame(dir, Batch)
+    End Sub
+
+    <Fact>
+    Public Sub YModemGUploadToRbTurnsToYModemFromTheFirstFileEachRun()
+        ' rb answers the YModem-G sender with "C", so the batch goes as YModem; the second run
+        ' starts from the first file again.
+        Dim dir As String = NewDir()
+        SampleBatch(dir & "/src")
+        Using r As New Recorder()
+            For run As Integer = 1 To 2
+                Using serial As New Line("EXEC:""rb -y""", dir & "/dst")
+                    r.Ended.Reset()
+                    Assert.True(r.Transfer(P.pYModemG, MegaPipeNet.enumAction.aUpload, dir & "/src", Batch))
+                    Assert.True(serial.Ends(10))
+                    r.Pipe.PortOpen = False
+                End Using
+                AssertSame(dir, Batch)
+                Array.ForEach(Directory.GetFiles(dir & "/dst"), AddressOf File.Delete)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub XModemDownloadWritesARepeatedLastBlockOnce()
+        ' The sender sends its last block twice, as it does when the ACK to it is lost, then EOT.
+        Dim dir As String = NewDir()
+        Dim data As Byte() = Sample(dir, "f.bin", 256)
+        Dim frames As New List(Of Byte)
+        For Each n As Integer In {1, 2, 2}
+            Dim block As Byte() = data.Skip((n - 1) * 128).Take(128).ToArray()
+            frames.AddRange({1, CByte(n), CByte(255 - n)})
+            frames.AddRange(block)
+            frames.Add(CByte(block.Sum(Function(b) CInt(b)) Mod 256))
+        Next
+        frames.Add(4)
+        File.WriteAllBytes(dir & "/frames.bin", frames.ToArray())
+        Using serial As New Line("SYSTEM:""head -c 1 >/dev/null; cat frames.bin; cat >/dev/null""", dir), r As New Recorder()
+            Assert.True(r.Transfer(P.pXModemChecksum, MegaPipeNet.enumAction.aDownload, dir & "/dst", "f.bin"))
+        End Using
+        Assert.Equal(data, File.ReadAllBytes(dir & "/dst/f.bin"))
     End Sub
 
     <Fact>

@@ -31,4 +31,45 @@ Public Class ZModemTests
         End Using
         AssertSame(dir, Batch)
     End Sub
+
+    <Fact>
+    Public Sub TheSenderWaitsForAReceiverThatIsSlowToFinishAFile()
+        ' This receiver's host takes 300 ms over each FinishFile, so its reply to the end of each
+        ' file comes late; the example sends.
+        Dim dir As String = NewDir()
+        SampleBatch(dir & "/src")
+        Using serial = Line.Pair(), r As New Recorder()
+            r.FinishFileDelay = 300
+            r.Prepare(P.pZModem, MegaPipeNet.enumAction.aDownload, dir & "/dst")
+            r.RunWithExample("pZModem upload " & dir & "/src " & String.Join(" ", Batch))
+            Assert.Equal(3, r.Count("FinishFile:"))
+        End Using
+        AssertSame(dir, Batch)
+    End Sub
+
+    <Fact>
+    Public Sub ADownloadEndsWellWithoutTheClosingOO()
+        ' The "OO" that sz writes last is dropped on its way.
+        Dim dir As String = NewDir()
+        SampleBatch(dir & "/src")
+        Dim dropOO As Func(Of Byte(), Byte()) = Function(bytes) If(Text.Encoding.ASCII.GetString(bytes) = "OO", New Byte() {}, bytes)
+        Using serial As New Line("sz a.bin", dir & "/src", dropOO), r As New Recorder()
+            r.Prepare(P.pZModem, MegaPipeNet.enumAction.aDownload, dir & "/dst")
+            Assert.True(r.Run(20))
+        End Using
+        AssertSame(dir, {"a.bin"})
+    End Sub
+
+    <Fact>
+    Public Sub ADamagedFileHeaderEndsTheDownloadWithAbortTransfer()
+        ' One byte of the name in sz's file-info subpacket is changed on its way, so its check fails.
+        Dim dir As String = NewDir()
+        SampleBatch(dir & "/src")
+        Dim damage As Func(Of Byte(), Byte()) = Function(bytes) Text.Encoding.GetEncoding(28591).GetBytes(Text.Encoding.GetEncoding(28591).GetString(bytes).Replace("a.bin", "x.bin"))
+        Using serial As New Line("sz a.bin", dir & "/src", damage), r As New Recorder()
+            r.Prepare(P.pZModem, MegaPipeNet.enumAction.aDownload, dir & "/dst")
+            Assert.False(r.Run(20))
+            Assert.True(r.Has("AbortTransfer"))
+        End Using
+    End Sub
 End Class
