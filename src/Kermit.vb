@@ -225,8 +225,8 @@ WaitDataLabel:
 
     Public Function Dec64(ByVal W As Integer) As Integer
         Dim dc As Integer
-        dc = dc - 1
-        If dc = 0 Then
+        dc = W - 1
+        If dc < 0 Then
             dc = 63
         End If
         Dec64 = dc
@@ -288,24 +288,27 @@ WaitDataLabel:
             UpdateCheck(TxBuf(3))
             nTxCount = 4
         Else
+            ' The header check, like the block check, sums the five characters as sent.
             SizeField = 0
             TxBuf(1) = ToChar(0)
-            UpdateCheck(0)
+            UpdateCheck(TxBuf(1))
+            SizeField = SizeField + TxBuf(1)
             TxBuf(2) = ToChar(PacketNo)
-            UpdateCheck(PacketNo)
-            SizeField = SizeField + PacketNo
+            UpdateCheck(TxBuf(2))
+            SizeField = SizeField + TxBuf(2)
             TxBuf(3) = PacketType
-            UpdateCheck(PacketType)
-            SizeField = SizeField + PacketType
-            TxBuf(4) = ToChar(n \ 95)
-            UpdateCheck(n \ 95)
-            SizeField = SizeField + (n \ 95)
-            TxBuf(5) = ToChar(n Mod 95)
-            UpdateCheck(n Mod 95)
-            SizeField = SizeField + (n Mod 95)
-            SizeField = (SizeField + (clsCommCalls.RightShift(SizeField, 6))) And 63
+            UpdateCheck(TxBuf(3))
+            SizeField = SizeField + TxBuf(3)
+            ' LENX1 and LENX2 count the data and the check characters, not SEQ and TYPE.
+            TxBuf(4) = ToChar((n - 2) \ 95)
+            UpdateCheck(TxBuf(4))
+            SizeField = SizeField + TxBuf(4)
+            TxBuf(5) = ToChar((n - 2) Mod 95)
+            UpdateCheck(TxBuf(5))
+            SizeField = SizeField + TxBuf(5)
+            SizeField = (SizeField + (clsCommCalls.RightShift(SizeField And 192, 6))) And 63
             TxBuf(6) = ToChar(SizeField)
-            UpdateCheck(SizeField)
+            UpdateCheck(TxBuf(6))
             nTxCount = 7
         End If
         For i = 0 To DataLen - 1
@@ -359,20 +362,24 @@ ReadPacketLabel:
         Buffer(0) = 1
         CheckSum = 0
         If UnChar(RxBuf(0)) = 0 Then
+            ' A long packet: the header check and the block check sum the characters as received,
+            ' from LEN on, and LENX1 and LENX2 count the data and the check characters.
             Buffer(1) = 0
+            UpdateCheck(RxBuf(0))
+            ep = RxBuf(0)
             If GetChar() = False Then
                 ReadPacket = False
                 Exit Function
             End If
             RxPacketNo = UnChar(RxBuf(0))
             UpdateCheck(RxBuf(0))
-            ep = RxPacketNo
+            ep = ep + RxBuf(0)
             Buffer(2) = UnChar(RxBuf(0))
             If GetChar() = False Then
                 ReadPacket = False
                 Exit Function
             End If
-            RxPacketType = UnChar(RxBuf(0))
+            RxPacketType = RxBuf(0)
             UpdateCheck(RxBuf(0))
             ep = ep + RxPacketType
             Buffer(3) = UnChar(RxBuf(0))
@@ -382,16 +389,16 @@ ReadPacketLabel:
             End If
             RxPacketLen = 95 * UnChar(RxBuf(0))
             UpdateCheck(RxBuf(0))
-            ep = ep + UnChar(RxBuf(0))
+            ep = ep + RxBuf(0)
             Buffer(4) = UnChar(RxBuf(0))
             If GetChar() = False Then
                 ReadPacket = False
                 Exit Function
             End If
-            RxPacketLen = RxPacketLen + UnChar(RxBuf(0))
+            RxPacketLen = RxPacketLen + UnChar(RxBuf(0)) - (GetCheckLen() - 2)
             UpdateCheck(RxBuf(0))
-            ep = ep + UnChar(RxBuf(0))
-            ep = (ep + clsCommCalls.RightShift(ep, 6)) And 63
+            ep = ep + RxBuf(0)
+            ep = (ep + clsCommCalls.RightShift(ep And 192, 6)) And 63
             Buffer(5) = UnChar(RxBuf(0))
             If GetChar() = False Then
                 ReadPacket = False
@@ -401,6 +408,7 @@ ReadPacketLabel:
                 ReadPacket = False
                 Exit Function
             End If
+            UpdateCheck(RxBuf(0))
             Buffer(6) = UnChar(RxBuf(0))
             BufStart = 7
         Else
@@ -745,8 +753,8 @@ Continue1:
 
     Public Sub NegoPara()
         Dim TmpCap As Byte
-        Dim I As Boolean = True
-        If HibitPrefix = Asc("Y") Or HibitPrefix = Asc("&") And bUseHiBit = I Then
+        ' The peer's "Y" or "&" agrees to this side's "&", whatever an earlier transfer agreed.
+        If HibitPrefix = Asc("Y") Or HibitPrefix = Asc("&") Then
             HibitPrefix = Asc("&")
             bUseHiBit = True
         Else
@@ -760,12 +768,10 @@ Continue1:
             bUseRepeat = False
         End If
         TmpCap = 0
-        ' Long packets are not agreed to: ReadPacket cannot read them.
+        ' Long packets are not agreed to.
         If (CapabilitiesMask And 2) > 0 Then
             If MaxLongPacketLen > 1024 And Not CapabilitiesMask = 0 Then
                 MaxLongPacketLen = 1024
-            Else
-                MaxLongPacketLen = -1
             End If
         End If
         CapabilitiesMask = TmpCap

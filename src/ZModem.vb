@@ -350,7 +350,6 @@ done:
     Public Sub SendAttn()
 
         Dim i As Integer
-        Dim AttnLen As Integer
 
         For i = 0 To AttnLen - 1
             SendByte((Attn(i)))
@@ -434,8 +433,11 @@ done:
         TxBuf(7) = ((clsCommCalls.RightShift(Crc, 8)) And &HFFI)
         TxBuf(8) = ((clsCommCalls.RightShift(Crc, 0)) And &HFFI)
 
+        ' SendByte builds its output in TxBuf, so the header is sent from a copy.
+        Dim Header(8) As Byte
+        Array.Copy(TxBuf, Header, 9)
         For i = 0 To 8
-            SendByte(TxBuf(i))
+            SendByte(Header(i))
         Next i
 
     End Sub
@@ -712,7 +714,7 @@ done:
 
         Temp = GetZDLE
 
-        If Temp = -1 Then
+        If Temp < 0 Then
             GetBinaryHeader = -1
             Exit Function
         Else
@@ -768,7 +770,7 @@ done:
         Dim I As Integer
 
         Temp = GetZDLE
-        If Temp = -1 Then
+        If Temp < 0 Then
             GetBinaryHeader32 = -1
             Exit Function
         Else
@@ -824,7 +826,7 @@ done:
         End If
 
         lCrc32Value = clsCommCalls.InitCrc32(&HEDB88320, &HFFFFFFFF)
-        lCrc32Value = clsCommCalls.AddCrc32(0, 5, lCrc32Value)
+        lCrc32Value = clsCommCalls.AddCrc32(0, 9, lCrc32Value)
 
         If ((lCrc32Value <> &HDEBB20E3)) Then
             GetBinaryHeader32 = -1
@@ -896,9 +898,8 @@ done:
                 ' ZCRCE, ZCRCG, ZCRCQ, ZCRCW frame ends
                 If (Temp = 360) Or (Temp = 361) Or (Temp = 362) Or (Temp = 363) Then
                     Buffer(nRxCount) = (Temp And &HFFI)
-                    nRxCount = nRxCount + 1
                     lCrc32Value = clsCommCalls.InitCrc32(&HEDB88320, &HFFFFFFFF)
-                    lCrc32Value = clsCommCalls.AddCrc32(0, nRxCount, lCrc32Value)
+                    lCrc32Value = clsCommCalls.AddCrc32(0, nRxCount + 1, lCrc32Value)
                     sent_crc_0 = GetZDLE And &HFFI
                     sent_crc_1 = GetZDLE And &HFFI
                     sent_crc_2 = GetZDLE And &HFFI
@@ -914,7 +915,7 @@ done:
                     Temp = 16
                     Exit Do
                 End If
-
+            Else
                 If Temp = -2 Then
                     Temp = -2
                     Exit Do
