@@ -65,14 +65,8 @@ Public Class XYModemTests
         Dim dir As String = NewDir()
         SampleBatch(dir & "/src")
         Using serial = Line.Pair(), r As New Recorder()
-            Dim peer = LaunchExample("pYModemG download " & dir & "/dst")
-            Try
-                Assert.True(r.Transfer(P.pYModemG, MegaPipeNet.enumAction.aUpload, dir & "/src", Batch))
-                Assert.True(peer.WaitForExit(10000))
-                Assert.Equal(0, peer.ExitCode)
-            Finally
-                EndProcess(peer)
-            End Try
+            r.Prepare(P.pYModemG, MegaPipeNet.enumAction.aUpload, dir & "/src", Batch)
+            r.RunWithExample("pYModemG download " & dir & "/dst")
         End Using
         AssertSame(dir, Batch)
     End Sub
