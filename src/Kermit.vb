@@ -124,35 +124,33 @@ Module Kermit
         Dim dwBytesRead As Integer
         Dim i As Integer
         Dim TotalByteRead As Integer
-        Dim J As Integer
+        Dim BlockCount As Integer
         Dim unitsize As Integer
         Dim LastSize As Integer
-        Dim nCount As Integer
 
         unitsize = 1200
 
-        nCount = count
-        If nCount = 0 Then
+        If count = 0 Then
             kReadPort = 0
             Exit Function
         End If
-        J = nCount \ unitsize
-        If nCount Mod unitsize <> 0 Then
-            J = J + 1
+        BlockCount = count \ unitsize
+        If count Mod unitsize <> 0 Then
+            BlockCount = BlockCount + 1
         End If
         TotalByteRead = 0
         ReDim MidBuf(unitsize - 1)
-        For i = 1 To J - 1
+        For i = 1 To BlockCount - 1
             Data = ReadFile(hPort, MidBuf, unitsize, dwBytesRead, 0)
             Array.Copy(MidBuf, 0, PortBuf, StartPos + (i - 1) * unitsize, dwBytesRead)
             Sleep(1)
             TotalByteRead = TotalByteRead + dwBytesRead
         Next
-        If (J - 1) * unitsize < nCount Then
-            LastSize = nCount - (J - 1) * unitsize
+        If (BlockCount - 1) * unitsize < count Then
+            LastSize = count - (BlockCount - 1) * unitsize
             ReDim MidBuf(LastSize - 1)
             Data = ReadFile(hPort, MidBuf, LastSize, dwBytesRead, 0)
-            Array.Copy(MidBuf, 0, PortBuf, StartPos + (J - 1) * unitsize, dwBytesRead)
+            Array.Copy(MidBuf, 0, PortBuf, StartPos + (BlockCount - 1) * unitsize, dwBytesRead)
             Sleep(1)
             TotalByteRead = TotalByteRead + dwBytesRead
         End If
@@ -506,35 +504,33 @@ ReadPacketLabel:
         Dim dwBytesRead As Integer
         Dim i As Integer
         Dim TotalByteRead As Integer
-        Dim J As Integer
+        Dim BlockCount As Integer
         Dim unitsize As Integer
         Dim LastSize As Integer
-        Dim nCount As Integer
 
         unitsize = 1200
 
-        nCount = count
-        If nCount = 0 Then
+        If count = 0 Then
             KReadFile = 0
             Exit Function
         End If
-        J = nCount \ unitsize
-        If nCount Mod unitsize <> 0 Then
-            J = J + 1
+        BlockCount = count \ unitsize
+        If count Mod unitsize <> 0 Then
+            BlockCount = BlockCount + 1
         End If
         TotalByteRead = 0
         ReDim MidBuf(unitsize - 1)
-        For i = 1 To J - 1
+        For i = 1 To BlockCount - 1
             Data = ReadFile(lFileHandle, MidBuf, unitsize, dwBytesRead, 0)
             Array.Copy(MidBuf, 0, FileBuf, StartPos + (i - 1) * unitsize, dwBytesRead)
             Sleep(1)
             TotalByteRead = TotalByteRead + dwBytesRead
         Next
-        If (J - 1) * unitsize < nCount Then
-            LastSize = nCount - (J - 1) * unitsize
+        If (BlockCount - 1) * unitsize < count Then
+            LastSize = count - (BlockCount - 1) * unitsize
             ReDim MidBuf(LastSize - 1)
             Data = ReadFile(lFileHandle, MidBuf, LastSize, dwBytesRead, 0)
-            Array.Copy(MidBuf, 0, FileBuf, StartPos + (J - 1) * unitsize, dwBytesRead)
+            Array.Copy(MidBuf, 0, FileBuf, StartPos + (BlockCount - 1) * unitsize, dwBytesRead)
             Sleep(1)
             TotalByteRead = TotalByteRead + dwBytesRead
         End If

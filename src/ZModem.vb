@@ -87,7 +87,6 @@ Module ZModem
         Dim OutBytes As Integer
         Dim BytesToRead As Integer
         Dim LastToRead As Integer
-        Dim RealToRead As Integer
         Dim TotalRead As Integer
 
         Dim LoopIterations As Integer
@@ -95,14 +94,13 @@ Module ZModem
         BytesToRead = 1200
 		
 		'--- zero bytes count bug fix ----
-		RealToRead = count
-		If RealToRead = 0 Then
+		If count = 0 Then
 			ZReadPort = 0
 			Exit Function
 		End If
 
-        LoopIterations = RealToRead \ BytesToRead
-        If RealToRead Mod BytesToRead <> 0 Then
+        LoopIterations = count \ BytesToRead
+        If count Mod BytesToRead <> 0 Then
             LoopIterations = LoopIterations + 1
         End If
 
@@ -117,8 +115,8 @@ Module ZModem
             TotalRead = TotalRead + OutBytes
         Next I
 
-        If (LoopIterations - 1) * BytesToRead < RealToRead Then
-            LastToRead = RealToRead - (LoopIterations - 1) * BytesToRead
+        If (LoopIterations - 1) * BytesToRead < count Then
+            LastToRead = count - (LoopIterations - 1) * BytesToRead
             ReDim MidBuf(LastToRead - 1)
             RetVal = ReadFile(hPort, MidBuf, LastToRead, OutBytes, 0)
             Array.Copy(MidBuf, 0, PortBuf, StartPos + (LoopIterations - 1) * BytesToRead, OutBytes)

@@ -152,24 +152,21 @@ Module clsCommCalls
 	Public Sub ReadData(ByVal length As Integer)
 		Dim lpNumberOfBytesRead As Integer
 		Dim result As Integer
-		Dim i, TimeOutLimit, Timeout_Renamed As Integer
-
-        Dim StatBuf As COMSTAT
+		Dim i, LastBlockLen As Integer
 		
 		Dim ReadBlock As Integer
 		ReadBlock = ReadBlockConst
-		Dim ReturnCode As Integer
-		Timeout_Renamed = length
+		Dim BlockCount As Integer
 		
-		If Timeout_Renamed = 0 Then Exit Sub
-		' ReturnCode is length divided by 1200, rounded up. The loop reads every chunk but the
+		If length = 0 Then Exit Sub
+		' BlockCount is length divided by 1200, rounded up. The loop reads every chunk but the
 		' last, and the tail read below takes 1 to 1200 bytes. Its condition holds for any length
 		' above 0, so an exact multiple such as 2400 ends with a full 1200-byte read there.
-		ReturnCode = Timeout_Renamed \ ReadBlock
-		If (Timeout_Renamed Mod ReadBlock) <> 0 Then ReturnCode = ReturnCode + 1
+		BlockCount = length \ ReadBlock
+		If (length Mod ReadBlock) <> 0 Then BlockCount = BlockCount + 1
 		
 		ReDim MidBuf(ReadBlock - 1)
-		For i = 1 To ReturnCode - 1
+		For i = 1 To BlockCount - 1
 			result = ReadFile(hPort, MidBuf, ReadBlock, lpNumberOfBytesRead, 0)
 			' Chunk i goes to the fixed offset (i - 1) * 1200 regardless of what the previous read
 			' returned. Only the bytes actually read are copied, so a short read leaves the rest
@@ -178,11 +175,11 @@ Module clsCommCalls
 			Sleep(1)
 		Next 
 		
-		If (ReturnCode - 1) * ReadBlock < Timeout_Renamed Then
-			TimeOutLimit = Timeout_Renamed - (ReturnCode - 1) * ReadBlock
-			ReDim MidBuf(TimeOutLimit - 1)
-			result = ReadFile(hPort, MidBuf, TimeOutLimit, lpNumberOfBytesRead, 0)
-			Array.Copy(MidBuf, 0, RxBuf, (ReturnCode - 1) * ReadBlock, lpNumberOfBytesRead)
+		If (BlockCount - 1) * ReadBlock < length Then
+			LastBlockLen = length - (BlockCount - 1) * ReadBlock
+			ReDim MidBuf(LastBlockLen - 1)
+			result = ReadFile(hPort, MidBuf, LastBlockLen, lpNumberOfBytesRead, 0)
+			Array.Copy(MidBuf, 0, RxBuf, (BlockCount - 1) * ReadBlock, lpNumberOfBytesRead)
 			Sleep(1)
 		End If
 	End Sub
@@ -196,27 +193,25 @@ Module clsCommCalls
     Public Function GoodReadFile(ByVal StartPos As Integer, ByVal count As Integer, ByVal flag As Boolean) As Integer
 		Dim lpNumberOfBytesRead As Integer
 		Dim result As Integer
-		Dim i, j, TotalReadCount, TimeOutLimit, Timeout_Renamed As Integer
-		Dim StatBuf As COMSTAT
+		Dim i, TotalReadCount, LastBlockLen As Integer
 		
 		Dim ReadBlock As Integer
 		ReadBlock = ReadBlockConst
-		Dim ReturnCode As Integer
-		Timeout_Renamed = count
-		If Timeout_Renamed = 0 Then
+		Dim BlockCount As Integer
+		If count = 0 Then
 			GoodReadFile = 0
 			Exit Function
 		End If
 		
-		ReturnCode = Timeout_Renamed \ ReadBlock
-		If (Timeout_Renamed Mod ReadBlock) <> 0 Then ReturnCode = ReturnCode + 1
+		BlockCount = count \ ReadBlock
+		If (count Mod ReadBlock) <> 0 Then BlockCount = BlockCount + 1
 		TotalReadCount = 0
 		
 		' invoke read file, modify overlappy
 		
 		OvlR.Offset = lCurrOffset
 		ReDim MidBuf(ReadBlock - 1)
-		For i = 1 To ReturnCode - 1
+		For i = 1 To BlockCount - 1
 			result = ReadFile(lFileHandle, MidBuf, ReadBlock, _
 				lpNumberOfBytesRead, 0)
 			OvlR.Offset = OvlR.Offset + lpNumberOfBytesRead
@@ -229,15 +224,15 @@ Module clsCommCalls
 			
 			TotalReadCount = TotalReadCount + lpNumberOfBytesRead
 		Next 
-        If (ReturnCode - 1) * ReadBlock < Timeout_Renamed Then
-			TimeOutLimit = Timeout_Renamed - (ReturnCode - 1) * ReadBlock
+        If (BlockCount - 1) * ReadBlock < count Then
+			LastBlockLen = count - (BlockCount - 1) * ReadBlock
 			
-			ReDim MidBuf(TimeOutLimit - 1)
-			result = ReadFile(lFileHandle, MidBuf, TimeOutLimit, lpNumberOfBytesRead, 0)
+			ReDim MidBuf(LastBlockLen - 1)
+			result = ReadFile(lFileHandle, MidBuf, LastBlockLen, lpNumberOfBytesRead, 0)
 			If Not flag Then
-                Array.Copy(MidBuf, 0, TxBuf, StartPos + (ReturnCode - 1) * ReadBlock, lpNumberOfBytesRead)
+                Array.Copy(MidBuf, 0, TxBuf, StartPos + (BlockCount - 1) * ReadBlock, lpNumberOfBytesRead)
 			Else
-                Array.Copy(MidBuf, 0, Buffer, StartPos + (ReturnCode - 1) * ReadBlock, lpNumberOfBytesRead)
+                Array.Copy(MidBuf, 0, Buffer, StartPos + (BlockCount - 1) * ReadBlock, lpNumberOfBytesRead)
 			End If
 			Sleep(1)
 			
@@ -255,22 +250,21 @@ Module clsCommCalls
     Public Sub GoodWriteFile(ByVal StartPos As Integer, ByVal count As Integer)
 		Dim lpNumberOfByteswritten As Integer
 		Dim result As Integer
-		Dim i, TimeOutLimit, Timeout_Renamed As Integer
+		Dim i, LastBlockLen As Integer
 		
 		Dim WriteBlock As Integer
 		WriteBlock = WriteBlockConst
-		Dim ReturnCode As Integer
-		Timeout_Renamed = count
-		If Timeout_Renamed = 0 Then Exit Sub
+		Dim BlockCount As Integer
+		If count = 0 Then Exit Sub
 		
-		ReturnCode = Timeout_Renamed \ WriteBlock
-		If (Timeout_Renamed Mod WriteBlock) <> 0 Then ReturnCode = ReturnCode + 1
+		BlockCount = count \ WriteBlock
+		If (count Mod WriteBlock) <> 0 Then BlockCount = BlockCount + 1
 		ReDim MidBuf(WriteBlock - 1)
 		
 		' invoke write file , movidy overlappy
 		
 		OvlW.Offset = lCurrOffset
-		For i = 1 To ReturnCode - 1
+		For i = 1 To BlockCount - 1
 			Sleep(1)
             Array.Copy(Buffer, StartPos + (i - 1) * WriteBlock, MidBuf, 0, WriteBlock)
 			result = WriteFile(lFileHandle, MidBuf, WriteBlock, _
@@ -278,11 +272,11 @@ Module clsCommCalls
 			OvlW.Offset = OvlW.Offset + lpNumberOfByteswritten
 		Next 
 		
-        If (ReturnCode - 1) * WriteBlock < Timeout_Renamed Then
-			TimeOutLimit = Timeout_Renamed - (ReturnCode - 1) * WriteBlock
-			ReDim MidBuf(TimeOutLimit - 1)
-            Array.Copy(Buffer, StartPos + (ReturnCode - 1) * WriteBlock, MidBuf, 0, TimeOutLimit)
-			result = WriteFile(lFileHandle, MidBuf, TimeOutLimit, _
+        If (BlockCount - 1) * WriteBlock < count Then
+			LastBlockLen = count - (BlockCount - 1) * WriteBlock
+			ReDim MidBuf(LastBlockLen - 1)
+            Array.Copy(Buffer, StartPos + (BlockCount - 1) * WriteBlock, MidBuf, 0, LastBlockLen)
+			result = WriteFile(lFileHandle, MidBuf, LastBlockLen, _
 				lpNumberOfByteswritten, 0)
 			Sleep(1)
 		End If
@@ -309,11 +303,11 @@ Module clsCommCalls
     ''' are read late-bound and must convert to Byte.
     ''' </summary>
     Public Sub WriteData()
-		Dim i, j, k, totalchrs, ReturnCode, TimeOutLimit, WriteBlock As Integer
+		Dim i, j, k, totalchrs, BlockCount, LastBlockLen, WriteBlock As Integer
 		Dim result As Integer
         Dim lpNumberOfByteswritten As Integer
         Dim outdata() As Byte
-		' outdata holds 1201 bytes, but only the first WriteBlock or TimeOutLimit bytes are passed
+		' outdata holds 1201 bytes, but only the first WriteBlock or LastBlockLen bytes are passed
 		' to WriteFile.
 		ReDim outdata(WriteBlockConst)
 		
@@ -322,11 +316,11 @@ Module clsCommCalls
 		
 		WriteBlock = WriteBlockConst
 		' For 2500 bytes, two full blocks leave k = 2400, and the tail sends the remaining 100.
-		ReturnCode = totalchrs \ WriteBlock
-		If (totalchrs Mod WriteBlock) <> 0 Then ReturnCode = ReturnCode + 1
+		BlockCount = totalchrs \ WriteBlock
+		If (totalchrs Mod WriteBlock) <> 0 Then BlockCount = BlockCount + 1
 		
 		k = 0
-		For i = 1 To ReturnCode - 1
+		For i = 1 To BlockCount - 1
 			For j = 0 To WriteBlock - 1
                 ' k counts the elements already sent; adding LBound maps it onto the array's own
                 ' index base.
@@ -338,12 +332,12 @@ Module clsCommCalls
 		Next 
 		
         If k < totalchrs Then
-            TimeOutLimit = totalchrs - k
+            LastBlockLen = totalchrs - k
             For j = 0 To totalchrs - k - 1
                 outdata(j) = vOutputData(k + LBound(vOutputData))
 				k = k + 1
 			Next 
-			result = WriteFile(hPort, outdata, TimeOutLimit, lpNumberOfByteswritten, 0)
+			result = WriteFile(hPort, outdata, LastBlockLen, lpNumberOfByteswritten, 0)
 			Sleep(1)
 		End If
 	End Sub
@@ -356,33 +350,29 @@ Module clsCommCalls
 	Public Sub TxData(ByVal start_index As Integer, ByVal length As Integer)
         Dim lpNumberOfByteswritten As Integer
         Dim result As Integer
-        Dim ReturnCode As Integer
-        Dim i, j, TimeoutLimit As Integer, WriteBlock As Integer
+        Dim BlockCount As Integer
+        Dim i, LastBlockLen As Integer, WriteBlock As Integer
 
         If length = 0 Then Exit Sub
 
         WriteBlock = WriteBlockConst
 
-        Dim TotalWriteCount As Integer
-        Dim Timeout As Integer
-
-        Timeout = length
-        ReturnCode = Timeout \ WriteBlock
-        If (Timeout Mod WriteBlock) <> 0 Then ReturnCode = ReturnCode + 1
+        BlockCount = length \ WriteBlock
+        If (length Mod WriteBlock) <> 0 Then BlockCount = BlockCount + 1
 
         ReDim MidBuf(WriteBlock - 1)
 
-        For i = 1 To ReturnCode - 1
+        For i = 1 To BlockCount - 1
             Array.Copy(TxBuf, start_index + (i - 1) * WriteBlock, MidBuf, 0, WriteBlock)
             result = WriteFile(hPort, MidBuf, WriteBlock, lpNumberOfByteswritten, 0)
             Sleep(1)
         Next i
 
-        If (ReturnCode - 1) * WriteBlock < Timeout Then
-            TimeoutLimit = Timeout - (ReturnCode - 1) * WriteBlock
-            ReDim MidBuf(TimeoutLimit - 1)
-            Array.Copy(TxBuf, start_index + (ReturnCode - 1) * WriteBlock, MidBuf, 0, TimeoutLimit)
-            result = WriteFile(hPort, MidBuf, TimeoutLimit, lpNumberOfByteswritten, 0)
+        If (BlockCount - 1) * WriteBlock < length Then
+            LastBlockLen = length - (BlockCount - 1) * WriteBlock
+            ReDim MidBuf(LastBlockLen - 1)
+            Array.Copy(TxBuf, start_index + (BlockCount - 1) * WriteBlock, MidBuf, 0, LastBlockLen)
+            result = WriteFile(hPort, MidBuf, LastBlockLen, lpNumberOfByteswritten, 0)
             Sleep(1)
         End If
 
