@@ -674,27 +674,27 @@ L0:
         ' always send exactly one file.
         If nXferProtocol = enumProtocol.pXModemChecksum Then
             nBlockSize = 128
-            XModemFlag = 21
+            XModemFlag = NAK
             nCheckSize = 1
             nTotalFiles = 1
         ElseIf nXferProtocol = enumProtocol.pXModemCRC Then
             nBlockSize = 128
             nCheckSize = 2
-            XModemFlag = 67
+            XModemFlag = Asc("C")
             nTotalFiles = 1
         ElseIf nXferProtocol = enumProtocol.pXModem1K Then
             nBlockSize = 1024
             nCheckSize = 2
-            XModemFlag = 67
+            XModemFlag = Asc("C")
             nTotalFiles = 1
         ElseIf nXferProtocol = enumProtocol.pYModem Then
             nBlockSize = 128
             nCheckSize = 2
-            XModemFlag = 67
+            XModemFlag = Asc("C")
         ElseIf nXferProtocol = enumProtocol.pYModemG Then
             nBlockSize = 128
             nCheckSize = 2
-            XModemFlag = 71
+            XModemFlag = Asc("G")
         End If
 
         RaiseEvent DoInit()
@@ -711,7 +711,7 @@ L0:
                     TimerOut.Enabled = False
                     FileIndex = 0
                     Exit Do
-                ElseIf RxBuf(nCount - 1) = 24 Then
+                ElseIf RxBuf(nCount - 1) = CAN Then
                     GoTo L0
                 ElseIf RxBuf(nCount - 1) = Asc("C") And nXferProtocol = enumProtocol.pYModemG Then
                     TimerOut.Enabled = False
@@ -769,9 +769,9 @@ L0:
             End If
             ' Header byte 1 (SOH) starts a 128-byte block, 2 (STX) a 1024-byte block.
             If nBlockSize = 128 Then
-                TxBuf(0) = 1
+                TxBuf(0) = SOH
             Else
-                TxBuf(0) = 2
+                TxBuf(0) = STX
             End If
             ' YModem block 0 has number 0 and complement &HFF, then the file name, a NUL and the
             ' size in decimal digits, padded with NUL. Only nBlockSize data bytes are checksummed and
@@ -819,10 +819,10 @@ L3:
                     'make xferFile compatible with hyperTerm, when last block is little than requested 1k size, change to 128bytes
                     If nBlockSize = 1024 And nReadCount <= 128 Then
                         nBlockSize = 128
-                        TxBuf(0) = 1
+                        TxBuf(0) = SOH
                     End If
                     ' The short last block is padded with &H1A to a full block.
-                    If nReadCount < nBlockSize Then XYModem.XYPadWithZero(3 + nReadCount, nBlockSize - nReadCount)
+                    If nReadCount < nBlockSize Then XYModem.XYPadWithCtrlZ(3 + nReadCount, nBlockSize - nReadCount)
                     If nXferProtocol = enumProtocol.pXModemChecksum Then
                         TxBuf(3 + nBlockSize) = XYModem.GetCheckSum(3, nBlockSize, False)
                     Else
@@ -856,14 +856,14 @@ L3:
                         nCount = clsCommCalls.GetAvailDataCount()
                         If nCount >= 1 Then
                             clsCommCalls.ReadData(nCount)
-                            If RxBuf(0) = 6 Then
+                            If RxBuf(0) = ACK Then
                                 bResend = False
                                 lBlockNum = lBlockNum + 1
                                 nTryTimes = 0
                                 nDataErrors = 0
                                 TimerOut.Enabled = False
                                 GoTo L3
-                            ElseIf RxBuf(0) = 21 Or RxBuf(0) = XModemFlag Then
+                            ElseIf RxBuf(0) = NAK Or RxBuf(0) = XModemFlag Then
                                 bResend = True
                                 If DataError() = False Then
                                     GoTo L0
@@ -871,11 +871,11 @@ L3:
                                 nTryTimes = 0
                                 TimerOut.Enabled = False
                                 GoTo L3
-                            ElseIf RxBuf(0) = 24 Then
+                            ElseIf RxBuf(0) = CAN Then
                                 clsCommCalls.ReadData(5)
-                                If RxBuf(0) = 24 And RxBuf(1) = 24 _
-                                    And RxBuf(2) = 24 And RxBuf(3) = 24 _
-                                    And RxBuf(4) = 24 Then
+                                If RxBuf(0) = CAN And RxBuf(1) = CAN _
+                                    And RxBuf(2) = CAN And RxBuf(3) = CAN _
+                                    And RxBuf(4) = CAN Then
                                     RaiseEvent AbortTransfer()
                                     TimerOut.Enabled = False
                                     bAction = False
@@ -899,7 +899,7 @@ L5:
             ' abandon the transfer.
             Do
                 If bAbort Then SendEndInfo() : Exit Sub
-                TxBuf(0) = 4
+                TxBuf(0) = EOT
                 clsCommCalls.ClearInput()
                 clsCommCalls.TxData(0, 1)
                 Sleep(10)
@@ -911,7 +911,7 @@ L5:
                     nCount = clsCommCalls.GetAvailDataCount()
                     If nCount >= 1 Then
                         clsCommCalls.ReadData(nCount)
-                        If RxBuf(0) = 6 Then
+                        If RxBuf(0) = ACK Then
                             TimerOut.Enabled = False
                             ' A YModem receiver follows the ACK with "C" (or "G") for the next block 0.
                             If (nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG) AndAlso Not WaitForYModemStart(nCount) Then GoTo L0
@@ -937,7 +937,7 @@ L6:
         Loop
 
         ' An all-zero block 0 tells a YModem receiver that the batch is over.
-        If (nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG) Then XYModem.SendEmpPacket()
+        If (nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG) Then XYModem.SendEmptyPacket()
 
         RaiseEvent FinishTransfer()
         TimerOut.Enabled = False
@@ -994,36 +994,36 @@ L0:
         If nXferProtocol = enumProtocol.pXModemChecksum Then
             nBlockSize = 128
             nCheckSize = 1
-            XModemFlag = 21
-            nHeader1 = 1
-            nHeader2 = 1
+            XModemFlag = NAK
+            nHeader1 = SOH
+            nHeader2 = SOH
             lXferCurrFileSize = 0
         ElseIf nXferProtocol = enumProtocol.pXModemCRC Then
             nBlockSize = 128
             nCheckSize = 2
             XModemFlag = Asc("C")
-            nHeader1 = 1
-            nHeader2 = 1
+            nHeader1 = SOH
+            nHeader2 = SOH
             lXferCurrFileSize = 0
         ElseIf nXferProtocol = enumProtocol.pXModem1K Then
             nBlockSize = 1024
             nCheckSize = 2
             XModemFlag = Asc("C")
-            nHeader1 = 1
-            nHeader2 = 2
+            nHeader1 = SOH
+            nHeader2 = STX
             lXferCurrFileSize = 0
         ElseIf nXferProtocol = enumProtocol.pYModem Then
             nBlockSize = 1024
             nCheckSize = 2
             XModemFlag = Asc("C")
-            nHeader1 = 1
-            nHeader2 = 2
+            nHeader1 = SOH
+            nHeader2 = STX
         ElseIf nXferProtocol = enumProtocol.pYModemG Then
             nBlockSize = 1024
             nCheckSize = 2
             XModemFlag = Asc("G")
-            nHeader1 = 1
-            nHeader2 = 2
+            nHeader1 = SOH
+            nHeader2 = STX
         End If
 
         StatusMsg = "Waiting ..."
@@ -1089,18 +1089,18 @@ L3:
             nComeInCount = 1
             clsCommCalls.ReadData(nComeInCount)
             ' A CAN counts as a stop only if the next five bytes read are all CAN.
-            If RxBuf(0) = 24 Then
+            If RxBuf(0) = CAN Then
                 clsCommCalls.ReadData(5)
-                If RxBuf(0) = 24 And RxBuf(1) = 24 _
-                    And RxBuf(2) = 24 And RxBuf(3) = 24 _
-                    And RxBuf(4) = 24 Then
+                If RxBuf(0) = CAN And RxBuf(1) = CAN _
+                    And RxBuf(2) = CAN And RxBuf(3) = CAN _
+                    And RxBuf(4) = CAN Then
                     RaiseEvent AbortTransfer()
                     CloseHandle(lFileHandle)
                     bAction = False
                     Exit Sub
                 End If
-            ElseIf RxBuf(0) = 4 Then
-                nLen = XYModem.XYGetLengthOFNonZeros(nPrevBlockSize)
+            ElseIf RxBuf(0) = EOT Then
+                nLen = XYModem.XYGetLengthWithoutPadding(nPrevBlockSize)
                 ' YModem's block 0 gave the size, which decides where the last block ends.
                 If nXferProtocol = enumProtocol.pYModem Or nXferProtocol = enumProtocol.pYModemG Then nLen = lXferCurrFileSize - lCount
                 ' Only a block still held is written: a repeated last block was written already.
@@ -1114,7 +1114,7 @@ L3:
                 RaiseEvent OneBlockDone()
                 RaiseEvent FinishFile(sDstFileName)
                 If nXferProtocol <> enumProtocol.pYModem And nXferProtocol <> enumProtocol.pYModemG Then
-                    TxBuf(0) = 6
+                    TxBuf(0) = ACK
                     clsCommCalls.TxData(0, 1)
                     TimerOut.Enabled = False
                     RaiseEvent FinishTransfer()
@@ -1122,11 +1122,11 @@ L3:
                     XferThread = Nothing
                     Exit Sub
                 ElseIf nXferProtocol = enumProtocol.pYModem Then
-                    TxBuf(0) = 6
+                    TxBuf(0) = ACK
                     TxBuf(1) = Asc("C")
                     clsCommCalls.TxData(0, 2)
                 ElseIf nXferProtocol = enumProtocol.pYModemG Then
-                    TxBuf(0) = 6
+                    TxBuf(0) = ACK
                     TxBuf(1) = Asc("G")
                     clsCommCalls.TxData(0, 2)
                 End If
@@ -1138,7 +1138,7 @@ L3:
                 TimerOut.Enabled = True
                 GoTo L5
             ElseIf RxBuf(0) = nHeader1 Or RxBuf(0) = nHeader2 Then
-                If RxBuf(0) = 1 Then
+                If RxBuf(0) = SOH Then
                     nBlockSize = 128
                 Else
                     nBlockSize = 1024
@@ -1208,7 +1208,7 @@ L3:
                         bSaveData = False
                         oHandle = (Buffer(3) = 0)
                         If oHandle Then
-                            TxBuf(0) = 6
+                            TxBuf(0) = ACK
                             clsCommCalls.TxData(0, 1)
                             TimerOut.Enabled = False
                             RaiseEvent FinishTransfer()
@@ -1248,7 +1248,7 @@ L3:
                         ' YModem answers ACK and "C" to ask for the first data block; YModem-G
                         ' sends only "G".
                         If nXferProtocol = enumProtocol.pYModem Then
-                            TxBuf(0) = 6
+                            TxBuf(0) = ACK
                             TxBuf(1) = Asc("C")
                             clsCommCalls.TxData(0, 2)
                         ElseIf nXferProtocol = enumProtocol.pYModemG Then
@@ -1262,13 +1262,13 @@ L3:
                         ' without saving. YModem-G never sends ACK or NAK.
                         bSaveData = True
                         nPrevBlockSize = nBlockSize
-                        TxBuf(0) = 6
+                        TxBuf(0) = ACK
                         If nXferProtocol <> enumProtocol.pYModemG Then
                             clsCommCalls.TxData(0, 1)
                         End If
                     Else
                         bSaveData = False
-                        TxBuf(0) = 6
+                        TxBuf(0) = ACK
                         If nXferProtocol <> enumProtocol.pYModemG Then
                             clsCommCalls.TxData(0, 1)
                         End If
@@ -1276,14 +1276,14 @@ L3:
                 Else
                     ' A bad check sends NAK so the sender repeats the block.
                     bSaveData = False
-                    TxBuf(0) = 21
+                    TxBuf(0) = NAK
                     If nXferProtocol <> enumProtocol.pYModemG Then
                         clsCommCalls.TxData(0, 1)
                     End If
                 End If
             Else
                 bSaveData = False
-                TxBuf(0) = 21
+                TxBuf(0) = NAK
                 If nXferProtocol <> enumProtocol.pYModemG Then
                     clsCommCalls.TxData(0, 1)
                 End If

@@ -1,25 +1,25 @@
 Module XYModem
-    Sub XYPadWithZero(ByVal start_index As Integer, ByVal length As Integer)
+    Sub XYPadWithCtrlZ(ByVal start_index As Integer, ByVal length As Integer)
         Dim i As Integer
         For i = 0 To (length - 1)
             TxBuf(start_index + i) = 26
         Next
     End Sub
 
-    Function XYGetLengthOFNonZeros(ByVal virtual_len As Integer)
+    Function XYGetLengthWithoutPadding(ByVal virtual_len As Integer)
         Dim i As Integer
         For i = 0 To virtual_len - 1
             ' Data begins at Buffer(3), so this walks back from the last data byte over &H1A
             ' filler.
             If (Buffer(2 + virtual_len - i) <> &H1A) Then
-                XYGetLengthOFNonZeros = virtual_len - i
+                XYGetLengthWithoutPadding = virtual_len - i
                 Exit Function
             End If
         Next
     End Function
-    Sub SendEmpPacket()
+    Sub SendEmptyPacket()
         Dim i As Short
-        TxBuf(0) = 1
+        TxBuf(0) = SOH
         TxBuf(1) = 0
         ' Block 0 with its complement &HFF and a zeroed data block ends the batch.
         TxBuf(2) = &HFF
@@ -48,7 +48,7 @@ Module XYModem
     Sub SendAbort()
         Dim i As Integer
         For i = 0 To 2
-            TxBuf(i) = &H18
+            TxBuf(i) = CAN
         Next
         For i = 0 To 2
             TxBuf(3 + i) = 8
