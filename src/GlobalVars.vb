@@ -167,8 +167,8 @@ Module GlobalVars
 	Public Const FILE_ATTRIBUTE_NORMAL As Integer = &H80
 	Public Const FILE_FLAG_OVERLAPPED As Integer = &H40000000
 	
-    Public nTryTimes As Object
-    Public nSubTimes As Object
+    Public nTryTimes As Integer
+    Public nSubTimes As Integer
 	
 	' Misc Variables
 	Public sWorkDir As String

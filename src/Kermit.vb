@@ -780,9 +780,9 @@ Continue1:
         Dim lRtn As Integer
         sFileName = sWorkDir & "\" & aSrcFileName(FileIndexVal)
 
-        lFileHandle = CreateFile(sFileName, &H80000000, 0, 0, 3, 128, 0)
+        lFileHandle = CreateFile(sFileName, GENERIC_READ, 0, 0, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL, 0)
 
-        If lFileHandle.ToInt32() = -1 Then
+        If lFileHandle.ToInt32() = INVALID_HANDLE_VALUE Then
             CreateFileInfo = False
             Return False
         End If

@@ -728,7 +728,7 @@ L0:
                 End If
             End If
             If bTimeIsOut Then
-                If nTryTimes = 6 Then GoTo L0
+                If nTryTimes = AllowedTrys Then GoTo L0
                 bTimeIsOut = False
                 TimerOut.Enabled = True
                 Sleep(10)
@@ -745,11 +745,10 @@ L0:
             nTotalBytes = 0
 
             sFileName = sWorkDir & "\" & aSrcFileName(FileIndex)
-            ' &H80000000 is read access. Share mode 0 keeps other openers out while sending, 3 is
-            ' OPEN_EXISTING and 128 is FILE_ATTRIBUTE_NORMAL.
-            lFileHandle = CreateFile(sFileName, &H80000000, 0, 0, 3, 128, 0)
+            ' Share mode 0 keeps other openers out while sending.
+            lFileHandle = CreateFile(sFileName, GENERIC_READ, 0, 0, OPEN_EXISTING, FILE_ATTRIBUTE_NORMAL, 0)
             ' An unopenable file is reported and skipped, and the next index is tried.
-            If lFileHandle.ToInt32 = -1 Then
+            If lFileHandle.ToInt32 = INVALID_HANDLE_VALUE Then
                 RaiseEvent HasError("Can not open file " + aSrcFileName(FileIndex))
                 FileIndex = FileIndex + 1
                 If FileIndex >= nTotalFiles Then Exit Do
@@ -884,7 +883,7 @@ L3:
                             End If
                         End If
                         If bTimeIsOut Then
-                            If nTryTimes = 6 Then GoTo L0
+                            If nTryTimes = AllowedTrys Then GoTo L0
                             bTimeIsOut = False
                             TimerOut.Enabled = True
                         End If
@@ -922,7 +921,7 @@ L5:
                         End If
                     End If
                 Loop Until bTimeIsOut
-                If nTryTimes = 6 Then GoTo L0
+                If nTryTimes = AllowedTrys Then GoTo L0
                 bTimeIsOut = False
                 TimerOut.Enabled = True
                 Sleep(10)
@@ -963,7 +962,7 @@ L0:
                 Return True
             End If
             If bTimeIsOut Then
-                If nTryTimes = 6 Then Return False
+                If nTryTimes = AllowedTrys Then Return False
                 bTimeIsOut = False
                 TimerOut.Enabled = True
             End If
@@ -1046,7 +1045,7 @@ L3:
                     TimerOut.Enabled = False
                     Exit Do
                 ElseIf bTimeIsOut Then
-                    If nTryTimes = 6 Then ' cancel transfer
+                    If nTryTimes = AllowedTrys Then ' cancel transfer
                         GoTo L0
                     End If
                     bTimeIsOut = False
@@ -1063,10 +1062,9 @@ L3:
         If bAbort Then SendEndInfo() : Exit Sub
         If nXferProtocol <> enumProtocol.pYModem And nXferProtocol <> enumProtocol.pYModemG Then 'for yModem, we should get the file name which sent by the sender
             sFileName = sWorkDir & "\" & sDstFileName
-            ' FILE_FLAG_OVERLAPPED is passed as the access mask, where its value &H40000000 means
-            ' write access. 2 is CREATE_ALWAYS, so an existing file of that name is truncated.
-            lFileHandle = CreateFile(sFileName, FILE_FLAG_OVERLAPPED, 0, 0, 2, 128, 0)
-            If lFileHandle.ToInt32 = -1 Then
+            ' CREATE_ALWAYS truncates an existing file of that name.
+            lFileHandle = CreateFile(sFileName, GENERIC_WRITE, 0, 0, CREATE_ALWAYS, FILE_ATTRIBUTE_NORMAL, 0)
+            If lFileHandle.ToInt32 = INVALID_HANDLE_VALUE Then
                 RaiseEvent HasError("Can not create file " + sDstFileName)
                 CloseHandle(lFileHandle)
                 GoTo L0
@@ -1178,7 +1176,7 @@ L3:
                         End If
                         clsCommCalls.ReadData(nComeInCount)
                     ElseIf bTimeIsOut Then
-                        If nTryTimes = 6 Then
+                        If nTryTimes = AllowedTrys Then
                             GoTo L0
                         End If
                         bTimeIsOut = False
@@ -1239,8 +1237,8 @@ L3:
                             RaiseEvent HasError("Can not create file " + sDstFileName + ".")
                             GoTo L0
                         End If
-                        lFileHandle = CreateFile(sFileName, FILE_FLAG_OVERLAPPED, 0, 0, 2, 128, 0)
-                        If lFileHandle.ToInt32 = -1 Then
+                        lFileHandle = CreateFile(sFileName, GENERIC_WRITE, 0, 0, CREATE_ALWAYS, FILE_ATTRIBUTE_NORMAL, 0)
+                        If lFileHandle.ToInt32 = INVALID_HANDLE_VALUE Then
                             RaiseEvent HasError("Can not create file " + sDstFileName + ".")
                             GoTo L0
                         End If
@@ -1300,7 +1298,7 @@ L5:
                     TimerOut.Enabled = False
                     Exit Do
                 ElseIf bTimeIsOut Then
-                    If nTryTimes = 6 Then 'cancel transfer
+                    If nTryTimes = AllowedTrys Then 'cancel transfer
                         GoTo L0
                     End If
                     bTimeIsOut = False
@@ -1346,7 +1344,7 @@ L1:
                 If i <> -1 Then Exit Do 'WaitHeader
 
                 If bTimeIsOut Then
-                    If nTryTimes = 6 Then GoTo L0
+                    If nTryTimes = AllowedTrys Then GoTo L0
                     bTimeIsOut = False
                     TimerOut.Enabled = True
                     Sleep(10)
@@ -1439,7 +1437,7 @@ NextFile:
                     GoTo AllDone
             End Select
             If bTimeIsOut Then
-                If nTryTimes = 6 Then GoTo L0
+                If nTryTimes = AllowedTrys Then GoTo L0
                 bTimeIsOut = False
                 TimerOut.Enabled = True
             End If
@@ -1459,7 +1457,7 @@ L7:
             lBlockNum = 0
             lSubCount = 0
             ' Seeks to the receiver's offset from the start of the file (move method 0).
-            SetFilePointer(lFileHandle, lRxPos, 0, 0)
+            SetFilePointer(lFileHandle, lRxPos, 0, FILE_BEGIN)
             ' With no buffer limit from the receiver, leftover input is dropped before streaming.
             If nRxBufLen = 0 Then
                 clsCommCalls.ClearInput()
@@ -1503,7 +1501,7 @@ L7:
                         i = ZModem.GetHeader()
                         If i <> -1 Then Exit Do 'WaitReceiver0
                         If bTimeIsOut Then
-                            If nTryTimes = 6 Then GoTo L0
+                            If nTryTimes = AllowedTrys Then GoTo L0
                             bTimeIsOut = False
                             TimerOut.Enabled = True
                         End If
@@ -1525,7 +1523,7 @@ L7:
                             Exit Do 'WaitReceiver1
                         End If
                         If bTimeIsOut Then
-                            If nTryTimes = 6 Then GoTo L0
+                            If nTryTimes = AllowedTrys Then GoTo L0
                             bTimeIsOut = False
                             TimerOut.Enabled = True
                         End If
@@ -1644,7 +1642,7 @@ L0:
             End If
 
             If bTimeIsOut Then
-                If nTryTimes = 6 Then GoTo L0
+                If nTryTimes = AllowedTrys Then GoTo L0
                 bTimeIsOut = False
                 TimerOut.Enabled = True
                 Sleep(10)
@@ -1676,8 +1674,8 @@ L4:
                     RaiseEvent HasError("Can not create file " + sDstFileName)
                     GoTo L0
                 End If
-                lFileHandle = CreateFile(sFileName, FILE_FLAG_OVERLAPPED, 0, 0, 2, 128, 0)
-                If lFileHandle.ToInt32 = -1 Then
+                lFileHandle = CreateFile(sFileName, GENERIC_WRITE, 0, 0, CREATE_ALWAYS, FILE_ATTRIBUTE_NORMAL, 0)
+                If lFileHandle.ToInt32 = INVALID_HANDLE_VALUE Then
                     RaiseEvent HasError("Can not create file " + sDstFileName)
                     CloseHandle(lFileHandle)
                     GoTo L0
@@ -1755,7 +1753,7 @@ L4:
                     Else
                         ' if timeout occurs
                         If bTimeIsOut Then
-                            If nTryTimes = 6 Then GoTo L0
+                            If nTryTimes = AllowedTrys Then GoTo L0
                             bTimeIsOut = False
                             TimerOut.Enabled = True
                         End If
@@ -1775,7 +1773,7 @@ L4:
                 Exit Sub
             Else
                 If bTimeIsOut Then
-                    If nTryTimes = 6 Then GoTo L0
+                    If nTryTimes = AllowedTrys Then GoTo L0
                     bTimeIsOut = False
                     TimerOut.Enabled = True
                 End If
@@ -1829,7 +1827,7 @@ LL3:
                             If (RxPacketType <> 81) Then Exit Do
 
                             If (bTimeIsOut) Then
-                                If (nTryTimes = 6) Then GoTo L0
+                                If (nTryTimes = AllowedTrys) Then GoTo L0
                                 bTimeIsOut = False
                                 TimerOut.Enabled = True
                                 Sleep(10)
@@ -1883,7 +1881,7 @@ LL2:
                             If bAbort Then GoTo L0
                             If (RxPacketType = 81) Then
                                 If (bTimeIsOut) Then
-                                    If (nTryTimes = 6) Then GoTo L0
+                                    If (nTryTimes = AllowedTrys) Then GoTo L0
                                     bTimeIsOut = False
                                     TimerOut.Enabled = True
                                     GoTo LL1
@@ -1937,7 +1935,7 @@ LL13:
 
                             If RxPacketType = 81 Then
                                 If bTimeIsOut Then
-                                    If nTryTimes = 6 Then
+                                    If nTryTimes = AllowedTrys Then
                                         GoTo L0
                                     End If
                                     bTimeIsOut = False
@@ -1994,7 +1992,7 @@ LL113:
 
                             If RxPacketType = 81 Then
                                 If bTimeIsOut Then
-                                    If nTryTimes = 6 Then
+                                    If nTryTimes = AllowedTrys Then
                                         GoTo L0
                                     End If
                                     bTimeIsOut = False
@@ -2095,7 +2093,7 @@ L1:
 
                         If (RxPacketType = 81) Then
                             If bTimeIsOut Then
-                                If nTryTimes = 6 Then GoTo L0
+                                If nTryTimes = AllowedTrys Then GoTo L0
                                 bTimeIsOut = False
                                 TimerOut.Enabled = True
                                 Sleep(10)
@@ -2126,7 +2124,7 @@ L1:
                         If bAbort Then GoTo L0
                         If (RxPacketType = 81) Then
                             If bTimeIsOut Then
-                                If nTryTimes = 6 Then GoTo L0
+                                If nTryTimes = AllowedTrys Then GoTo L0
                                 bTimeIsOut = False
                                 TimerOut.Enabled = True
                             End If
@@ -2144,8 +2142,8 @@ L1:
                                     RaiseEvent HasError("Can not create file " + sDstFileName)
                                     GoTo L0
                                 End If
-                                lFileHandle = CreateFile(sFileName, FILE_FLAG_OVERLAPPED, 0, 0, 2, 128, 0)
-                                If lFileHandle.ToInt32 = -1 Then
+                                lFileHandle = CreateFile(sFileName, GENERIC_WRITE, 0, 0, CREATE_ALWAYS, FILE_ATTRIBUTE_NORMAL, 0)
+                                If lFileHandle.ToInt32 = INVALID_HANDLE_VALUE Then
                                     RaiseEvent HasError("Can not create file " + sDstFileName)
                                     GoTo L0
                                 End If
@@ -2174,7 +2172,7 @@ L1:
                         If (RxPacketType = 81) Then
 
                             If bTimeIsOut Then
-                                If nTryTimes = 6 Then GoTo L0
+                                If nTryTimes = AllowedTrys Then GoTo L0
                                 bTimeIsOut = False
                                 TimerOut.Enabled = True
                             End If
@@ -2212,7 +2210,7 @@ L1:
                         If bAbort Then GoTo L0
                         If (RxPacketType = 81) Then ' we should be done!
                             If bTimeIsOut Then
-                                If nTryTimes = 6 Then GoTo L0
+                                If nTryTimes = AllowedTrys Then GoTo L0
                                 bTimeIsOut = False
                                 TimerOut.Enabled = True
                             End If
@@ -2232,8 +2230,8 @@ L1:
                                     RaiseEvent AbortTransfer()
                                     GoTo L0
                                 End If
-                                lFileHandle = CreateFile(sFileName, FILE_FLAG_OVERLAPPED, 0, 0, 2, 128, 0)
-                                If lFileHandle.ToInt32 = -1 Then
+                                lFileHandle = CreateFile(sFileName, GENERIC_WRITE, 0, 0, CREATE_ALWAYS, FILE_ATTRIBUTE_NORMAL, 0)
+                                If lFileHandle.ToInt32 = INVALID_HANDLE_VALUE Then
                                     RaiseEvent HasError("Can not create file " + sDstFileName)
                                     Kermit.SendPacket(66, LocalPacketNo, 0)
                                     RaiseEvent AbortTransfer()
@@ -2278,7 +2276,7 @@ L0:
         Dim bTmp As Boolean
         nDataErrors = nDataErrors + 1
         bTmp = True
-        If nDataErrors < 6 Then
+        If nDataErrors < AllowedTrys Then
             RaiseEvent HasError("Data error, try again...")
         Else
             RaiseEvent HasError("Too many errors, action stopped.")
@@ -2407,7 +2405,7 @@ L0:
         nTryTimes = nTryTimes + 1
         ' The sixth message comes at the point where the loops stop, since they test nTryTimes =
         ' 6.
-        If nTryTimes < 6 Then
+        If nTryTimes < AllowedTrys Then
             RaiseEvent HasError("No response (timeout), try again...")
         Else
             RaiseEvent HasError("Too many errors, action terminated.")
@@ -2626,11 +2624,10 @@ L0:
 
 
         ' Create the communication port file
-        hPort = CreateFile("\\.\" & sPort, &HC0000000, 0, 0, 3, 0, 0)
-        ' The \\.\ prefix lets names such as COM10 open. &HC0000000 asks for read and write, share
-        ' mode 0 makes the port exclusive, 3 is OPEN_EXISTING, and flags 0 keep the handle
-        ' non-overlapped. -1 is INVALID_HANDLE_VALUE.
-        If hPort.ToInt32 = -1 Then
+        hPort = CreateFile("\\.\" & sPort, GENERIC_READ Or GENERIC_WRITE, 0, 0, OPEN_EXISTING, 0, 0)
+        ' The \\.\ prefix lets names such as COM10 open. Share mode 0 makes the port exclusive,
+        ' and flags 0 keep the handle non-overlapped.
+        If hPort.ToInt32 = INVALID_HANDLE_VALUE Then
             RaiseEvent HasError("Can not open port " + sPort + ".")
             Exit Sub
         End If
