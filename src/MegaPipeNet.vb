@@ -1329,10 +1329,10 @@ L0:
 L1:
         'Put the Receiver to ReceiveString mode
         Do
-            ' "rz" and Enter for a remote command line, followed by a header of type 0.
-            TxBuf(0) = Asc("r") : TxBuf(1) = Asc("z") : TxBuf(2) = 13
+            ' "rz" and Enter for a remote command line, followed by a ZRQINIT header.
+            TxBuf(0) = Asc("r") : TxBuf(1) = Asc("z") : TxBuf(2) = CR
             clsCommCalls.TxData(0, 3)
-            nTxHeaderType = 0
+            nTxHeaderType = ZRQINIT
             ZModem.PutLongIntoHeader(0)
             clsCommCalls.ClearInput()
 
@@ -1355,31 +1355,31 @@ L1:
 
             Loop
 
-            If i = 272 Then
+            If i = GOTCAN Then
                 SendEndInfo()
                 Exit Sub
             End If
-            ' A type 14 header is answered by echoing its 32-bit value in a type 3 header.
-            If nRxHeaderType = 14 Then
+            ' A ZCHALLENGE header is answered by echoing its 32-bit value in a ZACK header.
+            If nRxHeaderType = ZCHALLENGE Then
                 j = ZModem.GetLongFromHeader()
                 ZModem.PutLongIntoHeader(j)
-                nTxHeaderType = 3
+                nTxHeaderType = ZACK
                 ZModem.SendHexHeader()
                 ' Setting Enabled to False and back to True restarts the 5-second countdown from
                 ' zero.
                 TimerOut.Enabled = False
                 TimerOut.Enabled = True
-            ElseIf nRxHeaderType = 1 Then
+            ElseIf nRxHeaderType = ZRINIT Then
                 ' Header bytes 0 and 1 give the receiver's buffer length, low byte first: 0 and
-                ' &H20 give 8192, and 0 means no limit. Bits 32, 64 and 128 of byte 3 set bCRC32,
-                ' bCtrlEsc and b8thEsc.
-                nRxBufLen = clsCommCalls.LeftShift(HeaderData(1), 8) + HeaderData(0)
-                bCRC32 = ((HeaderData(3) And 32) <> 0)
-                bCtrlEsc = ((HeaderData(3) And 64) <> 0)
-                b8thEsc = ((HeaderData(3) And 128) <> 0)
+                ' &H20 give 8192, and 0 means no limit. The flags CANFC32, ESCCTL and ESC8 in ZF0 set
+                ' bCRC32, bCtrlEsc and b8thEsc.
+                nRxBufLen = clsCommCalls.LeftShift(HeaderData(ZP1), 8) + HeaderData(ZP0)
+                bCRC32 = ((HeaderData(ZF0) And CANFC32) <> 0)
+                bCtrlEsc = ((HeaderData(ZF0) And ESCCTL) <> 0)
+                b8thEsc = ((HeaderData(ZF0) And ESC8) <> 0)
                 TimerOut.Enabled = False
                 GoTo L2
-            ElseIf nRxHeaderType = 16 Then
+            ElseIf nRxHeaderType = ZCAN Then
                 Exit Do
             End If
         Loop
@@ -1396,40 +1396,40 @@ L2:
 NextFile:
         If bAbort Then SendEndInfo() : Exit Sub
 
-        nTxHeaderType = 4
+        nTxHeaderType = ZFILE
         ZModem.PutLongIntoHeader(0)
-        HeaderData(2) = 4
+        HeaderData(ZF1) = zWriteClobber
         ZModem.SendHexHeader()
         If Not (ZModem.CreateFileInfo(FileIndex)) Then
             RaiseEvent HasError("Can not open file " + aSrcFileName(FileIndex))
             GoTo L0  'the sender can not continue work
         End If
         RaiseEvent StartFile(aSrcFileName(FileIndex))
-        ' 107 ends the file-info subpacket with a request for a reply, which the loop below waits
-        ' for.
-        nFrameEnd = 107
+        ' ZCRCW ends the file-info subpacket with a request for a reply, which the loop below
+        ' waits for.
+        nFrameEnd = ZCRCW
         clsCommCalls.ClearInput()
         ZModem.SendData16()
         nTryTimes = 0
         TimerOut.Enabled = True
         Do 'WaitReceiver
             If bAbort Then SendEndInfo() : Exit Sub
-            ' 9 carries the offset the receiver wants data from, and 5 skips this file. 16, 8 and
-            ' 7 end the session, and -1 means no header yet. Any other type jumps to the closing
+            ' ZRPOS carries the offset the receiver wants data from, and ZSKIP skips this file.
+            ' ZCAN, ZFIN and ZABORT end the session, and -1 means no header yet. Any other type jumps to the closing
             ' handshake.
             i = ZModem.GetHeader()
             Select Case nRxHeaderType
-                Case 5
+                Case ZSKIP
                     GoTo AsyncDone
-                Case 9
+                Case ZRPOS
                     Exit Do 'WaitReceiver
-                Case 16
+                Case ZCAN
                     SendEndInfo()
                     Exit Sub
-                Case 8
+                Case ZFIN
                     SendEndInfo()
                     Exit Sub
-                Case 7
+                Case ZABORT
                     SendEndInfo()
                     Exit Sub
                 Case -1
@@ -1451,7 +1451,7 @@ NextFile:
 L7:
         Do 'SentFile
             lTxPos = lRxPos
-            nTxHeaderType = 10
+            nTxHeaderType = ZDATA
             ZModem.PutLongIntoHeader(lTxPos)
             ZModem.SendBinaryHeader()
             lBlockNum = 0
@@ -1472,25 +1472,25 @@ L7:
                 If nRxBufLen > 0 Then
                     lSubCount = lSubCount + nTmp
                 End If
-                ' 104 ends the file's data, 107 makes the receiver reply before more data, and 105
-                ' streams on. With an 8192-byte receiver buffer, the ninth 1 KB subpacket brings
-                ' lSubCount to 9216 and ends with 107.
+                ' ZCRCE ends the file's data, ZCRCW makes the receiver reply before more data, and
+                ' ZCRCG streams on. With an 8192-byte receiver buffer, the ninth 1 KB subpacket brings
+                ' lSubCount to 9216 and ends with ZCRCW.
                 If lTxPos = lFileSize Then
-                    nFrameEnd = 104
+                    nFrameEnd = ZCRCE
                 ElseIf nRxBufLen > 0 And lSubCount > nRxBufLen Then
-                    nFrameEnd = 107
+                    nFrameEnd = ZCRCW
                 Else
-                    nFrameEnd = 105
+                    nFrameEnd = ZCRCG
                 End If
                 If nTxCount >= 0 Then
                     ZModem.SendData16()
                     RaiseEvent OneBlockDone()
                 End If
-                ' After the last subpacket, a type 11 header carries the end offset. A type 1
+                ' After the last subpacket, a ZEOF header carries the end offset. A ZRINIT
                 ' reply means the file arrived. Any other reply reopens the file and resends from
                 ' lRxPos.
-                If nFrameEnd = 104 And nTxCount >= 0 Then
-                    nTxHeaderType = 11
+                If nFrameEnd = ZCRCE And nTxCount >= 0 Then
+                    nTxHeaderType = ZEOF
                     ZModem.PutLongIntoHeader(lTxPos)
                     ZModem.SendHexHeader()
                     nTryTimes = 0
@@ -1506,14 +1506,14 @@ L7:
                             TimerOut.Enabled = True
                         End If
                     Loop
-                    If nRxHeaderType = 1 Then
+                    If nRxHeaderType = ZRINIT Then
                         TimerOut.Enabled = False
                         GoTo CompleteSkip
                     End If
                     CloseHandle(lFileHandle)
                     ZModem.CreateFileInfo(FileIndex)
                     GoTo L7
-                ElseIf nFrameEnd = 107 And nTxCount >= 0 Then
+                ElseIf nFrameEnd = ZCRCW And nTxCount >= 0 Then
                     nTryTimes = 0
                     TimerOut.Enabled = True
                     Do 'WaitReceiver1
@@ -1528,12 +1528,12 @@ L7:
                             TimerOut.Enabled = True
                         End If
                     Loop
-                    ' Type 3 acknowledges the window, so the count restarts and a new data header
+                    ' ZACK acknowledges the window, so the count restarts and a new data header
                     ' carries the current offset.
-                    If nRxHeaderType = 3 Then
+                    If nRxHeaderType = ZACK Then
                         lSubCount = 0
                         TimerOut.Enabled = False
-                        nTxHeaderType = 10
+                        nTxHeaderType = ZDATA
                         ZModem.PutLongIntoHeader(lTxPos)
                         ZModem.SendBinaryHeader()
                         Continue Do
@@ -1545,12 +1545,12 @@ L7:
                 ElseIf nTxCount < 0 Then
                     GoTo CompleteSkip
                 Else
-                    ' Between subpackets, a waiting type 9 header interrupts streaming to resend
+                    ' Between subpackets, a waiting ZRPOS header interrupts streaming to resend
                     ' from the offset it carries.
                     If clsCommCalls.GetAvailDataCount() > 0 Then
                         Sleep(1)
                         i = ZModem.GetHeader()
-                        If nRxHeaderType = 9 Then 'The Receiver ask for resending this BLOCK
+                        If nRxHeaderType = ZRPOS Then 'The Receiver ask for resending this BLOCK
                             Exit Do
                         End If
                     End If
@@ -1567,7 +1567,7 @@ L7:
             RaiseEvent HasError("The receiver side of ZModem is asking resending data.")
         Loop 'SentFile
 CompleteSkip:
-        If nFrameEnd = 104 Then
+        If nFrameEnd = ZCRCE Then
             RaiseEvent FinishFile(aSrcFileName(FileIndex))
             FileIndex = FileIndex + 1
             CloseHandle(lFileHandle)
@@ -1581,15 +1581,15 @@ AsyncDone:
         If FileIndex < nTotalFiles Then GoTo NextFile
 AllDone:
         If bAbort Then SendEndInfo() : Exit Sub
-        ' Header type 8 closes the session. The wait for the receiver's type 8 has no timeout, and
+        ' ZFIN closes the session. The wait for the receiver's ZFIN has no timeout, and
         ' only an abort ends it early; "OO" follows as the final bytes the receiver reads.
-        nTxHeaderType = 8
+        nTxHeaderType = ZFIN
         ZModem.PutLongIntoHeader(0)
         ZModem.SendHexHeader()
         Do
             If bAbort Then SendEndInfo() : Exit Sub
             i = ZModem.GetHeader()
-        Loop While nRxHeaderType <> 8
+        Loop While nRxHeaderType <> ZFIN
         Sleep(1)
         TxBuf(0) = Asc("O")
         TxBuf(1) = Asc("O")
@@ -1623,20 +1623,20 @@ L0:
         Do
             If bAbort Then SendEndInfo() : Exit Sub
             i = ZModem.GetHeader()
-            If nRxHeaderType = 0 Then
+            If nRxHeaderType = ZRQINIT Then
                 TimerOut.Enabled = False
                 ' Sets the buffer length this component's sender reads from header bytes 0 and 1.
-                ' Byte 3 = "G" (&H47) is read by that sender as bCtrlEsc set and bCRC32 and
-                ' b8thEsc clear.
+                ' ZF0 asks for every control character escaped, which that sender reads as bCtrlEsc
+                ' set and bCRC32 and b8thEsc clear.
                 ZModem.PutLongIntoHeader(&H2000)
-                HeaderData(3) = Asc("G")
-                nTxHeaderType = 1
+                HeaderData(ZF0) = CANFDX Or CANOVIO Or CANBRK Or ESCCTL
+                nTxHeaderType = ZRINIT
                 nTryTimes = 0
                 TimerOut.Enabled = True
                 ZModem.SendHexHeader()
                 Exit Do
             End If
-            If nRxHeaderType = 16 Then
+            If nRxHeaderType = ZCAN Then
                 SendEndInfo()
                 Exit Sub
             End If
@@ -1654,7 +1654,7 @@ L4:
         Do
             If bAbort Then SendEndInfo() : Exit Sub
             i = ZModem.GetHeader()
-            If nRxHeaderType = 4 Then
+            If nRxHeaderType = ZFILE Then
                 ' FileDataCRC32 selects 32-bit or 16-bit checks for the data subpackets.
                 If FileDataCRC32 Then
                     j = ZModem.GetData32()
@@ -1662,9 +1662,9 @@ L4:
                     j = ZModem.GetData16()
                 End If
 
-                ' The file-info subpacket must end with the reply-requested code 363; anything
+                ' The file-info subpacket must end with the reply-requested GOTCRCW; anything
                 ' else ends the transfer.
-                If j <> 363 Then GoTo L0
+                If j <> GOTCRCW Then GoTo L0
                 ' GetFileInfo leaves the name in sFileName and the size in lFileSize, as the next
                 ' lines use them.
                 ZModem.GetFileInfo()
@@ -1688,11 +1688,11 @@ L4:
                 End If
                 ' Always asks for data from offset 0, so an interrupted file restarts rather than
                 ' resuming.
-                nTxHeaderType = 9 : lRxBytes = 0
+                nTxHeaderType = ZRPOS : lRxBytes = 0
                 ZModem.PutLongIntoHeader(lRxBytes)
                 ZModem.SendHexHeader()
                 lBlockNum = 0
-            ElseIf nRxHeaderType = 10 Then
+            ElseIf nRxHeaderType = ZDATA Then
                 nTryTimes = 0
                 TimerOut.Enabled = True
                 Do 'ReceiveData
@@ -1704,9 +1704,9 @@ L4:
                     End If
                     If bAbort Then SendEndInfo() : Exit Sub
 
-                    ' 361 means more data follows. 363 also wants an acknowledgement carrying the
-                    ' byte count. 360 ends the data, and the next header is read after it.
-                    If j = 361 Then
+                    ' GOTCRCG means more data follows. GOTCRCW also wants an acknowledgement carrying
+                    ' the byte count. GOTCRCE ends the data, and the next header is read after it.
+                    If j = GOTCRCG Then
                         TimerOut.Enabled = False
                         lCurrOffset = lXferCurrBytes
                         ZModem.SaveToFile()
@@ -1715,18 +1715,18 @@ L4:
                         RaiseEvent OneBlockDone()
                         nTryTimes = 0
                         TimerOut.Enabled = True
-                    ElseIf j = 363 Then
+                    ElseIf j = GOTCRCW Then
                         TimerOut.Enabled = False
                         lCurrOffset = lXferCurrBytes
                         ZModem.SaveToFile()
                         lRxBytes = lRxBytes + nRxCount
                         lXferCurrBytes = lXferCurrBytes + nRxCount
                         RaiseEvent OneBlockDone()
-                        nTxHeaderType = 3
+                        nTxHeaderType = ZACK
                         ZModem.PutLongIntoHeader(lRxBytes)
                         ZModem.SendHexHeader()
                         GoTo L4
-                    ElseIf j = 360 Then
+                    ElseIf j = GOTCRCE Then
                         TimerOut.Enabled = False
                         lCurrOffset = lXferCurrBytes
                         ZModem.SaveToFile()
@@ -1734,14 +1734,14 @@ L4:
                         lXferCurrBytes = lXferCurrBytes + nRxCount
                         RaiseEvent OneBlockDone()
                         j = ZModem.GetHeader()
-                        ' Type 11 marks the end of the file. The file is closed, and a type 1
+                        ' ZEOF marks the end of the file. The file is closed, and a ZRINIT
                         ' header says this side is ready for the next one.
-                        If nRxHeaderType = 11 Then
+                        If nRxHeaderType = ZEOF Then
                             lTmp = ZModem.GetLongFromHeader()
                             RaiseEvent FinishFile(sDstFileName)
                             CloseHandle(lFileHandle)
                             ZModem.PutLongIntoHeader(0)
-                            nTxHeaderType = 1
+                            nTxHeaderType = ZRINIT
                             ZModem.SendHexHeader()
                             nTryTimes = 0
                             TimerOut.Enabled = True
@@ -1759,9 +1759,9 @@ L4:
                         End If
                     End If
                 Loop 'ReceiveData
-            ElseIf nRxHeaderType = 8 Then
+            ElseIf nRxHeaderType = ZFIN Then
                 Sleep(1)
-                nTxHeaderType = 8
+                nTxHeaderType = ZFIN
                 ZModem.PutLongIntoHeader(0)
                 ZModem.SendHexHeader()
                 j = ZModem.TimeOutRead() 'ignore char "O" which the Sender would send

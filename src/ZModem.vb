@@ -166,7 +166,7 @@ L1:
         Sleep(1)
         msecs = msecs + 1
         If msecs > 100 Then
-            TimeOutRead = -2
+            TimeOutRead = ZTIMEOUT
             Exit Function
         End If
         GoTo L1
@@ -252,7 +252,7 @@ L0:
         End If
         b2 = b And &H7FI
         lClrLastChar = zLastChar And &H7FI
-        If bCtrlEsc Or (b = &H10) Or (b = cXON) Or (b = &H13) Or (b = &H90) Or (b = &H91) Or (b = &H93) Or (b = &H18) Then
+        If bCtrlEsc Or (b = &H10) Or (b = cXON) Or (b = &H13) Or (b = &H90) Or (b = &H91) Or (b = &H93) Or (b = ZDLE) Then
             OkChar = True
             zLastChar = b Xor &H40
         Else
@@ -270,7 +270,6 @@ L0:
 
         Dim i As Integer
         Dim j As Integer
-        Dim ThrowAway As Integer
 
         j = 0
         zLastChar = 0
@@ -278,8 +277,7 @@ L0:
             Dim ch As Byte
             ch = Buffer(i)
             If EscapeChar(ch) Then
-                ThrowAway = ThrowAway + &H18
-                TxBuf(j) = &H18
+                TxBuf(j) = ZDLE
                 j = j + 1
             End If
             TxBuf(j) = zLastChar
@@ -310,7 +308,7 @@ L0:
             GoTo nextcheck
         End If
 
-        TxBuf(j) = &H18
+        TxBuf(j) = ZDLE
         j = j + 1
         TxBuf(j) = (b2 Xor &H40)
         j = j + 1
@@ -321,15 +319,15 @@ nextcheck:
         b2 = b And &H7FI
         b3 = zLastChar And &H7FI
 
-        If (b = &H10) Or (b = cXON) Or (b = &H13) Or (b = &H90) Or (b = &H91) Or (b = &H93) Or (b = &H18) Then
-            TxBuf(j) = &H18
+        If (b = &H10) Or (b = cXON) Or (b = &H13) Or (b = &H90) Or (b = &H91) Or (b = &H93) Or (b = ZDLE) Then
+            TxBuf(j) = ZDLE
             j = j + 1
             TxBuf(j) = (b Xor &H40)
             j = j + 1
             zLastChar = (b Xor &H40)
         Else
             If ((b2 = cCR) And (b3 = &H40)) Then
-                TxBuf(j) = &H18
+                TxBuf(j) = ZDLE
                 j = j + 1
                 TxBuf(j) = (b Xor &H40)
                 j = j + 1
@@ -358,7 +356,7 @@ done:
         Dim i As Integer
 
         For i = 0 To 7
-            TxBuf(i) = &H18
+            TxBuf(i) = CAN
         Next i
         For i = 0 To 7
             TxBuf(8 + i) = &H8
@@ -371,14 +369,13 @@ done:
 
         ' This routine sends a 7 byte binary zmodem header
 
-        Const cCAN As Integer = &H18
         Dim i As Integer
 
        
 
-        TxBuf(0) = &H2A
-        TxBuf(1) = cCAN
-        TxBuf(2) = &H41
+        TxBuf(0) = ZPAD
+        TxBuf(1) = ZDLE
+        TxBuf(2) = ZBIN
         clsCommCalls.TxData(0, 3)
 
         TxBuf(0) = nTxHeaderType
@@ -405,16 +402,15 @@ done:
 
         ' This routine sends a 9 byte binary zmodem header with a 32 bit crc
 
-        Const cCAN As Integer = &H18
         Dim i As Integer
         Dim Temp As Integer
         Dim Crc As Integer
 
         Temp = 0
 
-        TxBuf(0) = &H2A
-        TxBuf(1) = cCAN
-        TxBuf(2) = &H43
+        TxBuf(0) = ZPAD
+        TxBuf(1) = ZDLE
+        TxBuf(2) = ZBIN32
         clsCommCalls.TxData(0, 3)
 
         TxBuf(0) = nTxHeaderType
@@ -444,15 +440,14 @@ done:
         ' This Routine sends a hex zmodem header
 
         Const cCR As Integer = &HD
-        Const cCAN As Integer = &H18
         Const cXON As Integer = &H11
         Dim i As Integer
 
         'ZDLE, then hex
-        TxBuf(0) = &H2A
-        TxBuf(1) = &H2A
-        TxBuf(2) = cCAN
-        TxBuf(3) = &H42
+        TxBuf(0) = ZPAD
+        TxBuf(1) = ZPAD
+        TxBuf(2) = ZDLE
+        TxBuf(3) = ZHEX
 
         TxBuf(4) = GetHexHi(nTxHeaderType)
         TxBuf(5) = GetHexLo(nTxHeaderType)
@@ -473,7 +468,7 @@ done:
         TxBuf(18) = cCR
         TxBuf(19) = 138 'LF with parity bit on
 
-        If (nTxHeaderType <> 8) And (nTxHeaderType <> 3) Then
+        If (nTxHeaderType <> ZFIN) And (nTxHeaderType <> ZACK) Then
             TxBuf(20) = cXON
             clsCommCalls.TxData(0, 21)
         Else
@@ -488,14 +483,14 @@ done:
         Buffer(nTxCount) = (nFrameEnd And &HFFI)
         clsCommCalls.CRC16(0, nTxCount + 1, True)
 
-        TxBuf(0) = &H18
+        TxBuf(0) = ZDLE
         TxBuf(1) = nFrameEnd
         clsCommCalls.TxData(0, 2)
 
         SendByte(clsCommCalls.CRC16Hi)
         SendByte(clsCommCalls.CRC16Lo)
 
-        If nFrameEnd = &H6BI Then
+        If nFrameEnd = ZCRCW Then
             TxBuf(0) = cXON
             clsCommCalls.TxData(0, 1)
         End If
@@ -512,7 +507,7 @@ done:
             SendByte(Buffer(i))
         Next i
 
-        TxBuf(0) = &H18
+        TxBuf(0) = ZDLE
         TxBuf(1) = nFrameEnd
         clsCommCalls.TxData(0, 2)
 		
@@ -526,7 +521,7 @@ done:
         SendByte((clsCommCalls.RightShift(lCrc32Value, 8)) And &HFFI)
         SendByte((clsCommCalls.RightShift(lCrc32Value, 0)) And &HFFI)
 
-        If nFrameEnd = &H6BI Then
+        If nFrameEnd = ZCRCW Then
             TxBuf(0) = cXON
             clsCommCalls.TxData(0, 1)
         End If
@@ -546,21 +541,21 @@ done:
         GetLongFromHeader = val
 
     End Function
-    Public Function PutLongIntoHeader(ByVal val As Integer) As Object
+    Public Sub PutLongIntoHeader(ByVal val As Integer)
 
         HeaderData(0) = (val And &HFFI)
         HeaderData(1) = ((clsCommCalls.RightShift(val, 8)) And &HFFI)
         HeaderData(2) = ((clsCommCalls.RightShift(val, 16)) And &HFFI)
         HeaderData(3) = ((clsCommCalls.RightShift(val, 24)) And &HFFI)
 
-    End Function
+    End Sub
 
     Public Function GetZDLE() As Integer
         Dim c As Integer
 
         c = TimeOutRead
 
-        If c <> &H18 Then
+        If c <> ZDLE Then
             GetZDLE = c
             Exit Function
         End If
@@ -572,7 +567,7 @@ done:
             Exit Function
         End If
 
-        If c = &H18 Then
+        If c = CAN Then
             c = TimeOutRead
             If c < 0 Then
                 GetZDLE = c
@@ -580,7 +575,7 @@ done:
             End If
         End If
 
-        If c = &H18 Then
+        If c = CAN Then
             c = TimeOutRead
             If c < 0 Then
                 GetZDLE = c
@@ -588,7 +583,7 @@ done:
             End If
         End If
 
-        If c = &H18 Then
+        If c = CAN Then
             c = TimeOutRead
             If c < 0 Then
                 GetZDLE = c
@@ -596,25 +591,25 @@ done:
             End If
         End If
 
-        If c = &H18 Then
-            GetZDLE = 272
+        If c = CAN Then
+            GetZDLE = GOTCAN
             Exit Function
         End If
 
         ' ZCRCE, ZCRCG, ZCRCQ, ZCRCW
-        If (c = &H68) Or (c = &H69) Or (c = &H6A) Or (c = &H6B) Then
-            GetZDLE = c Or &H100I
+        If (c = ZCRCE) Or (c = ZCRCG) Or (c = ZCRCQ) Or (c = ZCRCW) Then
+            GetZDLE = c Or GOTOR
             Exit Function
         End If
 
         ' ZRUB0
-        If c = &H6C Then
+        If c = ZRUB0 Then
             GetZDLE = &H7FI
             Exit Function
         End If
 
         ' ZRUB1
-        If c = &H6D Then
+        If c = ZRUB1 Then
             GetZDLE = &HFFI
             Exit Function
         End If
@@ -651,7 +646,7 @@ done:
             Buffer(0) = nRxHeaderType
         End If
 
-        If nRxHeaderType = 4 Or nRxHeaderType = 10 Then
+        If nRxHeaderType = ZFILE Or nRxHeaderType = ZDATA Then
             FileDataCRC32 = False
         End If
 
@@ -720,7 +715,7 @@ done:
             Buffer(0) = nRxHeaderType
         End If
 
-        If nRxHeaderType = 4 Or nRxHeaderType = 10 Then
+        If nRxHeaderType = ZFILE Or nRxHeaderType = ZDATA Then
             FileDataCRC32 = False
         End If
 
@@ -776,7 +771,7 @@ done:
             Buffer(0) = nRxHeaderType
         End If
 
-        If nRxHeaderType = 4 Or nRxHeaderType = 10 Then
+        If nRxHeaderType = ZFILE Or nRxHeaderType = ZDATA Then
             FileDataCRC32 = False
         End If
 
@@ -846,7 +841,7 @@ done:
             Temp = GetZDLE
             If clsCommCalls.RightShift(Temp, 8) Then
                 ' ZCRCE, ZCRCG, ZCRCQ, ZCRCW frame ends
-                If (Temp = 360) Or (Temp = 361) Or (Temp = 362) Or (Temp = 363) Then
+                If (Temp = GOTCRCE) Or (Temp = GOTCRCG) Or (Temp = GOTCRCQ) Or (Temp = GOTCRCW) Then
                     Buffer(nRxCount) = (Temp And &HFFI)
                     clsCommCalls.CRC16(0, nRxCount + 1, True)
 
@@ -859,17 +854,16 @@ done:
                         Exit Function
                     End If
                 End If
-                If (Temp = 272) Then
-                    Temp = 16
+                If (Temp = GOTCAN) Then
+                    Temp = ZCAN
                     Exit Do
                 End If
             Else
-                If Temp = -2 Then
-                    Temp = -2
+                If Temp = ZTIMEOUT Then
                     Exit Do
                 End If
-                If Temp = -3 Then
-                    Temp = -2
+                If Temp = RCDO Then
+                    Temp = ZTIMEOUT
                     Exit Do
                 End If
             End If
@@ -894,7 +888,7 @@ done:
             Temp = GetZDLE
             If clsCommCalls.RightShift(Temp, 8) Then
                 ' ZCRCE, ZCRCG, ZCRCQ, ZCRCW frame ends
-                If (Temp = 360) Or (Temp = 361) Or (Temp = 362) Or (Temp = 363) Then
+                If (Temp = GOTCRCE) Or (Temp = GOTCRCG) Or (Temp = GOTCRCQ) Or (Temp = GOTCRCW) Then
                     Buffer(nRxCount) = (Temp And &HFFI)
                     lCrc32Value = clsCommCalls.InitCrc32(&HEDB88320, &HFFFFFFFF)
                     lCrc32Value = clsCommCalls.AddCrc32(0, nRxCount + 1, lCrc32Value)
@@ -909,17 +903,16 @@ done:
                         Exit Function
                     End If
                 End If
-                If (Temp = 272) Then
-                    Temp = 16
+                If (Temp = GOTCAN) Then
+                    Temp = ZCAN
                     Exit Do
                 End If
             Else
-                If Temp = -2 Then
-                    Temp = -2
+                If Temp = ZTIMEOUT Then
                     Exit Do
                 End If
-                If Temp = -3 Then
-                    Temp = -2
+                If Temp = RCDO Then
+                    Temp = ZTIMEOUT
                     Exit Do
                 End If
             End If
@@ -937,15 +930,15 @@ done:
 
         Temp = TimeOutRead
 
-        If (Temp <> &H2A) And (Temp <> &H72) And (Temp <> 272) Then
+        If (Temp <> ZPAD) And (Temp <> &H72) And (Temp <> GOTCAN) Then
             nRxHeaderType = -1
             GetHeader = -1
             Exit Function
         End If
 
-        If Temp = 272 Then
-            nRxHeaderType = 16
-            GetHeader = 272
+        If Temp = GOTCAN Then
+            nRxHeaderType = ZCAN
+            GetHeader = GOTCAN
             Exit Function
         End If
 
@@ -954,7 +947,7 @@ done:
             Temp = TimeOutRead
             Temp = TimeOutRead
             Temp = TimeOutRead
-            If Temp <> &H2A Then
+            If Temp <> ZPAD Then
                 nRxHeaderType = -1
                 GetHeader = -1
                 Exit Function
@@ -963,30 +956,30 @@ done:
 
         Temp = TimeOutRead
 
-        If Temp = &H2A Then
+        If Temp = ZPAD Then
             Temp = TimeOutRead
-            If Temp <> &H18 Then
+            If Temp <> ZDLE Then
                 nRxHeaderType = -1
                 GetHeader = -1
                 Exit Function
             End If
 
             Temp = TimeOutRead
-            If Temp <> &H42 Then
+            If Temp <> ZHEX Then
                 nRxHeaderType = -1
                 GetHeader = -1
                 Exit Function
             End If
 
-            HeaderFormat = &H42
+            HeaderFormat = ZHEX
             GetHeader = GetHexHeader
-        ElseIf Temp = &H18 Then
+        ElseIf Temp = ZDLE Then
             Temp = TimeOutRead
-            If Temp = &H41 Then
-                HeaderFormat = &H41
+            If Temp = ZBIN Then
+                HeaderFormat = ZBIN
                 GetHeader = GetBinaryHeader
-            ElseIf Temp = &H43 Then
-                HeaderFormat = &H43
+            ElseIf Temp = ZBIN32 Then
+                HeaderFormat = ZBIN32
                 GetHeader = GetBinaryHeader32
             Else
                 nRxHeaderType = -1
@@ -1052,7 +1045,6 @@ done:
     End Function
     Public Sub GetFileInfo()
 
-        Dim j As Integer
         Dim OkFileName As Boolean
 
 
