@@ -205,12 +205,12 @@ WaitDataLabel:
     End Sub
 
     Public Function ToChar(ByVal ch As Byte) As Integer
-        ToChar = ch + 32
+        ToChar = ch + SP
     End Function
 
 
     Public Function UnChar(ByVal ch As Byte) As Integer
-        UnChar = ch - 32
+        UnChar = ch - SP
     End Function
 
     Public Function Ctrl(ByVal ch As Byte) As Integer
@@ -232,7 +232,7 @@ WaitDataLabel:
 
 
     Public Function IsCtl(ByVal c As Integer) As Boolean
-        If c <= 31 Or c = &H7F Then
+        If c <= 31 Or c = DEL Then
             IsCtl = True
         Else
             IsCtl = False
@@ -266,7 +266,7 @@ WaitDataLabel:
     Public Sub SendPacket(ByVal PacketType As Byte, ByVal PacketNo As Integer, ByVal DataLen As Integer)
 
         Dim i As Integer
-        Dim SizeField As Object
+        Dim HeaderCheck As Integer
         Dim n As Integer
         If PadCount > 0 Then
             For i = 0 To PadCount - 1
@@ -274,10 +274,10 @@ WaitDataLabel:
             Next i
             clsCommCalls.TxData(0, PadCount)
         End If
-        TxBuf(0) = 1
+        TxBuf(0) = SOH
         n = DataLen + GetCheckLen()
         CheckSum = 0
-        If n < 94 Then
+        If n < MAXPACKSIZ Then
             TxBuf(1) = ToChar(n)
             UpdateCheck(TxBuf(1))
             TxBuf(2) = ToChar(PacketNo)
@@ -287,25 +287,25 @@ WaitDataLabel:
             nTxCount = 4
         Else
             ' The header check, like the block check, sums the five characters as sent.
-            SizeField = 0
+            HeaderCheck = 0
             TxBuf(1) = ToChar(0)
             UpdateCheck(TxBuf(1))
-            SizeField = SizeField + TxBuf(1)
+            HeaderCheck = HeaderCheck + TxBuf(1)
             TxBuf(2) = ToChar(PacketNo)
             UpdateCheck(TxBuf(2))
-            SizeField = SizeField + TxBuf(2)
+            HeaderCheck = HeaderCheck + TxBuf(2)
             TxBuf(3) = PacketType
             UpdateCheck(TxBuf(3))
-            SizeField = SizeField + TxBuf(3)
+            HeaderCheck = HeaderCheck + TxBuf(3)
             ' LENX1 and LENX2 count the data and the check characters, not SEQ and TYPE.
             TxBuf(4) = ToChar((n - 2) \ 95)
             UpdateCheck(TxBuf(4))
-            SizeField = SizeField + TxBuf(4)
+            HeaderCheck = HeaderCheck + TxBuf(4)
             TxBuf(5) = ToChar((n - 2) Mod 95)
             UpdateCheck(TxBuf(5))
-            SizeField = SizeField + TxBuf(5)
-            SizeField = (SizeField + (clsCommCalls.RightShift(SizeField And 192, 6))) And 63
-            TxBuf(6) = ToChar(SizeField)
+            HeaderCheck = HeaderCheck + TxBuf(5)
+            HeaderCheck = (HeaderCheck + (clsCommCalls.RightShift(HeaderCheck And 192, 6))) And 63
+            TxBuf(6) = ToChar(HeaderCheck)
             UpdateCheck(TxBuf(6))
             nTxCount = 7
         End If
@@ -341,12 +341,12 @@ WaitDataLabel:
 
     Public Function ReadPacket()
         Dim i As Integer
-        Dim ep As Integer
+        Dim HeaderCheck As Integer
         RxPacketType = Asc("Q")
         CheckSum = 0
 ReadPacketLabel:
         If GetChar() = True Then
-            If RxBuf(0) <> 1 Then
+            If RxBuf(0) <> SOH Then
                 GoTo ReadPacketLabel
             End If
         Else
@@ -364,14 +364,14 @@ ReadPacketLabel:
             ' from LEN on, and LENX1 and LENX2 count the data and the check characters.
             Buffer(1) = 0
             UpdateCheck(RxBuf(0))
-            ep = RxBuf(0)
+            HeaderCheck = RxBuf(0)
             If GetChar() = False Then
                 ReadPacket = False
                 Exit Function
             End If
             RxPacketNo = UnChar(RxBuf(0))
             UpdateCheck(RxBuf(0))
-            ep = ep + RxBuf(0)
+            HeaderCheck = HeaderCheck + RxBuf(0)
             Buffer(2) = UnChar(RxBuf(0))
             If GetChar() = False Then
                 ReadPacket = False
@@ -379,7 +379,7 @@ ReadPacketLabel:
             End If
             RxPacketType = RxBuf(0)
             UpdateCheck(RxBuf(0))
-            ep = ep + RxPacketType
+            HeaderCheck = HeaderCheck + RxPacketType
             Buffer(3) = UnChar(RxBuf(0))
             If GetChar() = False Then
                 ReadPacket = False
@@ -387,7 +387,7 @@ ReadPacketLabel:
             End If
             RxPacketLen = 95 * UnChar(RxBuf(0))
             UpdateCheck(RxBuf(0))
-            ep = ep + RxBuf(0)
+            HeaderCheck = HeaderCheck + RxBuf(0)
             Buffer(4) = UnChar(RxBuf(0))
             If GetChar() = False Then
                 ReadPacket = False
@@ -395,14 +395,14 @@ ReadPacketLabel:
             End If
             RxPacketLen = RxPacketLen + UnChar(RxBuf(0)) - (GetCheckLen() - 2)
             UpdateCheck(RxBuf(0))
-            ep = ep + RxBuf(0)
-            ep = (ep + clsCommCalls.RightShift(ep And 192, 6)) And 63
+            HeaderCheck = HeaderCheck + RxBuf(0)
+            HeaderCheck = (HeaderCheck + clsCommCalls.RightShift(HeaderCheck And 192, 6)) And 63
             Buffer(5) = UnChar(RxBuf(0))
             If GetChar() = False Then
                 ReadPacket = False
                 Exit Function
             End If
-            If UnChar(RxBuf(0)) <> ep Then
+            If UnChar(RxBuf(0)) <> HeaderCheck Then
                 ReadPacket = False
                 Exit Function
             End If
@@ -686,7 +686,7 @@ Continue1:
         MaxTimeout = 5
         PadCount = 0
         PadChar = 0
-        Terminator = 13
+        Terminator = CR
         CtrlPrefix = Asc("#")
         HibitPrefix = Asc("&")
         CheckType = 49
