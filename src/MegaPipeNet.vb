@@ -982,8 +982,8 @@ L0:
         Dim i, j As Integer
         Dim sFileName As String
         Dim nLen As Integer
-        Dim sCheck As Boolean
-        Dim oHandle As Boolean
+        Dim bCheckOK As Boolean
+        Dim bBatchEnd As Boolean
         On Error GoTo L0
         If bAbort = True Then GoTo L0
 
@@ -1187,25 +1187,25 @@ L3:
                 ' A checksum is one byte after the data; a CRC is two, high byte first.
                 If nXferProtocol = enumProtocol.pXModemChecksum Then
                     If Buffer(3 + nBlockSize) = XYModem.GetCheckSum(3, nBlockSize, True) Then
-                        sCheck = True
+                        bCheckOK = True
                     Else
-                        sCheck = False
+                        bCheckOK = False
                     End If
                 Else
                     clsCommCalls.CRC16(3, nBlockSize, True)
                     If Buffer(3 + nBlockSize) = clsCommCalls.CRC16Hi And Buffer(4 + nBlockSize) = clsCommCalls.CRC16Lo Then
-                        sCheck = True
+                        bCheckOK = True
                     Else
-                        sCheck = False
+                        bCheckOK = False
                     End If
                 End If
-                If sCheck Then
+                If bCheckOK Then
                     ' Block 0 before any data is a YModem header. An empty file name ends the
                     ' batch.
                     If Buffer(1) = 0 And lCount = 0 Then
                         bSaveData = False
-                        oHandle = (Buffer(3) = 0)
-                        If oHandle Then
+                        bBatchEnd = (Buffer(3) = 0)
+                        If bBatchEnd Then
                             TxBuf(0) = ACK
                             clsCommCalls.TxData(0, 1)
                             TimerOut.Enabled = False
@@ -2610,7 +2610,7 @@ L0:
     ''' </summary>
     Private Sub OpenPort()
 
-        Dim dtime As Double
+        Dim dLimitShare As Double
         Dim controltmtos As commtimeouts
         Dim dcbPort As dcb
         bConnected = False
@@ -2652,16 +2652,16 @@ L0:
         dcbPort.parity = nParity
         dcbPort.bytesize = nDataBit + 4
         dcbPort.stopbits = nStopBit
-        ' dtime is the fraction of the 32768-byte input queue used for both the XON and XOFF
+        ' dLimitShare is the fraction of the 32768-byte input queue used for both the XON and XOFF
         ' limits: 0.1 gives 3277 bytes, and 0.25 with XON/XOFF gives 8192.
-        dtime = 0.1
+        dLimitShare = 0.1
 
         If nFlowControl = enumFlowControl.fcXonXoff Then
             ' 256 and 512 are fOutX and fInX in the low word of the DCB bit field. Flags are ORed
             ' onto the state GetCommState returned, so bits the driver already had set stay set
             ' for every FlowControl choice.
             dcbPort.flags = dcbPort.flags Or 256 Or 512
-            dtime = 0.25
+            dLimitShare = 0.25
 
         ElseIf nFlowControl = enumFlowControl.fcHardware Then
             ' &H4 is fOutxCtsFlow, &H2000 sets fRtsControl to 2 (RTS handshake) and &H10 sets
@@ -2670,8 +2670,8 @@ L0:
         End If
         dcbPort.xonchar = nXonChar
         dcbPort.xoffchar = nXoffChar
-        dcbPort.xonlim = CShort(dtime * 32768)
-        dcbPort.xofflim = CShort(dtime * 32768)
+        dcbPort.xonlim = CShort(dLimitShare * 32768)
+        dcbPort.xofflim = CShort(dLimitShare * 32768)
 
         If (SetCommState(hPort, dcbPort) = 0) Then
             RaiseEvent HasError("SetCommState() function failed.")

@@ -393,7 +393,7 @@ Module clsCommCalls
             ' Swaps the two bytes of the 16-bit value. Masking first keeps the operands
             ' nonnegative, so the division-based RightShift acts as a logical shift.
             nCRC16 = RightShift(nCRC16 And &HFF00, 8) Or _
-                (LeftShift(nCRC16 And CShort(&HFFS), 8) And &HFFFF)
+                (LeftShift(nCRC16 And &HFF, 8) And &HFFFF)
             If Not InCRC Then
                 nCRC16 = nCRC16 Xor TxBuf(start_index + i)
             Else
@@ -404,7 +404,7 @@ Module clsCommCalls
             ' is a 32-bit Integer.
             nCRC16 = nCRC16 Xor RightShift(nCRC16 And &HF0S, 4)
             nCRC16 = nCRC16 Xor (LeftShift(nCRC16 And &HFS, 12) And &HFFFF)
-            nCRC16 = nCRC16 Xor (LeftShift(nCRC16 And CShort(&HFFS), 5) And &HFFFF)
+            nCRC16 = nCRC16 Xor (LeftShift(nCRC16 And &HFF, 5) And &HFFFF)
         Next i
 
         CRC16Hi = RightShift(nCRC16, 8) And &HFFS
@@ -417,7 +417,7 @@ Module clsCommCalls
     ''' GlobalVars stays unfilled. With the default Seed, Crc32Table(128) = &amp;HEDB88320 and
     ''' Crc32Table(1) = &amp;H77073096.
     ''' </summary>
-    Public Function InitCrc32(Optional ByVal Seed As Integer = CInt(&HEDB88320), Optional ByVal Precondition As Integer = CInt(&HFFFFFFFF)) As Integer
+    Public Function InitCrc32(Optional ByVal Seed As Integer = &HEDB88320, Optional ByVal Precondition As Integer = &HFFFFFFFF) As Integer
 		Dim k, i As Integer
 		Dim j As Integer
 		On Error Resume Next
